@@ -18,7 +18,7 @@ Public Class FormLauncher
 
     Public Sub New()
         ' SystemDefault leaves the choice of TLS version to the operating system.
-        Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.SystemDefault
+        System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.SystemDefault
         UpgradeSettingsIfRequired()
 
         Me.SetForms()
@@ -39,7 +39,7 @@ Public Class FormLauncher
 
         InitializeComponent()
 
-        ProcessManager.CheckForAppStatup()
+        My.ProcessManager.CheckForAppStatup()
 
         NotifyIcon1.BalloonTipText = ApplicationName
         NotifyIcon1.BalloonTipTitle = ApplicationName
@@ -241,7 +241,7 @@ Public Class FormLauncher
         ' already checked today, or checking is not permitted. The awaited calls run only if the
         ' earlier tests pass.
         If IsPcLocked OrElse IsMainFormVisible() OrElse
-            Await ProcessManager.ServerCheckedToday() OrElse
+            Await My.ProcessManager.ServerCheckedToday() OrElse
             Not Await WinApiGateway.IsCheckingPermitted() Then
             Return
         End If
@@ -253,9 +253,9 @@ Public Class FormLauncher
         Dim displayNotificationAfterInstall As Boolean? = Nothing
 
         Try
-            If Await ProcessManager.CheckServerForUpdates(True, Updates.DisplayType.None) Then
+            If Await My.ProcessManager.CheckServerForUpdates(True, Updates.DisplayType.NothingSelected) Then
 
-                For Each anUpdate In ProcessManager.SelectedUpdates
+                For Each anUpdate In My.ProcessManager.SelectedUpdates
                     ' Stop scanning once both flags are decided; later updates cannot change
                     ' either one.
                     If displayNotificationAfterDefer.HasValue AndAlso displayNotificationAfterInstall.HasValue Then
@@ -270,7 +270,7 @@ Public Class FormLauncher
                         Continue For
                     End If
 
-                    If Await ProcessManager.IsUpdateDownloaded(anUpdate) Then
+                    If Await My.ProcessManager.IsUpdateDownloaded(anUpdate) Then
                         displayNotificationAfterDefer = If(displayNotificationAfterDefer, True)
                     Else
                         displayNotificationAfterInstall = If(displayNotificationAfterInstall, True)
@@ -286,7 +286,7 @@ Public Class FormLauncher
                         'check if download is permitted
                         If Await WinApiGateway.IsDownloadPermitted() Then
                             'trigger the update download in the background and notify when it completes
-                            Await ProcessManager.DownloadUpdates()
+                            Await My.ProcessManager.DownloadUpdates()
                             ' After a background download, fall through to the "ready to be
                             ' installed" balloon below.
                             displayNotificationAfterDefer = True 'install / prompt at next application start
@@ -315,7 +315,7 @@ Public Class FormLauncher
         End If
 
         ' The balloon stays for 30000 ms, that is 30 seconds.
-        NotifyIcon1.ShowBalloonTip(30000, Application.ProductName, message, ToolTipIcon.Info)
+        NotifyIcon1.ShowBalloonTip(30000, System.Windows.Forms.Application.ProductName, message, ToolTipIcon.Info)
 
         ' When reminders are not suppressed, the list is cleared first, so it ends up holding only
         ' the current selection.
@@ -324,7 +324,7 @@ Public Class FormLauncher
             Settings.ShownNotifications = String.Empty
         End If
 
-        For Each anUpdate In ProcessManager.SelectedUpdates
+        For Each anUpdate In My.ProcessManager.SelectedUpdates
             Dim updateId = anUpdate.GetVersionedHash()
             If Not Settings.ShownNotifications.Contains(updateId) Then
                 Settings.ShownNotifications += updateId

@@ -70,7 +70,7 @@ Partial Public Class FormUpdater
 				Me.StatusBarMain.Panels("progressOperation").ProgressBarInfo.Value = 0
 				' Installs count whole updates, so "[Value] of [Range]" reads for example "2 of 5"
 				' with five selected. Downloads use a 0 to 100 scale.
-				Me.StatusBarMain.Panels("progressOperation").ProgressBarInfo.Maximum = If(currentOperation = Operation.Install, ProcessManager.SelectedUpdates.Count, 100)
+				Me.StatusBarMain.Panels("progressOperation").ProgressBarInfo.Maximum = If(currentOperation = Operation.Install, My.ProcessManager.SelectedUpdates.Count, 100)
 			End If
 			'Configures the toolbar accoring to the state of the operation
 			Select Case currentOperation
@@ -127,20 +127,20 @@ Partial Public Class FormUpdater
 		' The counter is reset before each count because DownloadToolStripMenuItem is enabled from
 		' it below.
 		Me.m_filesToDownload = 0
-		For Each updateToInstall As Braretix.SmartInstall.Shared.Updates.UpdateBase In ProcessManager.SelectedUpdates
+		For Each updateToInstall As Braretix.SmartInstall.Shared.Updates.UpdateBase In My.ProcessManager.SelectedUpdates
 			' Only downloadable updates that are not yet downloaded are counted. For example, a 40
 			' MB update with a 1 MB readme adds 41 MB and one file.
-			If TypeOf updateToInstall Is Braretix.SmartInstall.Shared.Updates.DownloadableUpdate AndAlso Not Await ProcessManager.IsUpdateDownloaded(updateToInstall) Then
+			If TypeOf updateToInstall Is Braretix.SmartInstall.Shared.Updates.DownloadableUpdate AndAlso Not Await My.ProcessManager.IsUpdateDownloaded(updateToInstall) Then
 				Dim updateObject As Braretix.SmartInstall.Shared.Updates.DownloadableUpdate = CType(updateToInstall, Braretix.SmartInstall.Shared.Updates.DownloadableUpdate)
 				fileSizeTotal += updateObject.UpdateSize + updateObject.ReadMeFileSize
 				Me.m_filesToDownload += 1
 			End If
 		Next
-		Me.StatusBarMain.Panels("filesSelected").Text = String.Format("{0} selected", ProcessManager.SelectedUpdates.Count)
+		Me.StatusBarMain.Panels("filesSelected").Text = String.Format("{0} selected", My.ProcessManager.SelectedUpdates.Count)
 		Me.StatusBarMain.Panels("filesDownload").Text = String.Format("{0} to download", Me.m_filesToDownload)
 		Me.StatusBarMain.Panels("totalDownloadSize").Text = Await GetFormattedFileSize(fileSizeTotal, "0 MB")
 		' This setting overrides the enabled state that ControlElementsEnabled gave the button.
-		Me.ButtonInstall.Enabled = ProcessManager.SelectedUpdates.Count > 0
+		Me.ButtonInstall.Enabled = My.ProcessManager.SelectedUpdates.Count > 0
 		Me.DownloadToolStripMenuItem.Enabled = m_filesToDownload > 0
 	End Function
 

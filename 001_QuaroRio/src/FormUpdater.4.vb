@@ -9,7 +9,7 @@ Partial Public Class FormUpdater
 
 #Region "Methods"
 
-    Private Async Function LoadUpdates() As Task
+    Private Async Function LoadUpdates(Optional tab As TabPage = Nothing) As Task
         LayoutLogic.SuspendLayout(tabPlugins)
         lvwUpdates.Items.Clear()
 
@@ -20,7 +20,7 @@ Partial Public Class FormUpdater
         Dim updateManagers As New List(Of UpdateManager)
 
         ' Select all update managers (ActiveX and Plugins) or a specific one when a tab is selected
-        Dim selectedPackage As Package = TryCast(tabPlugins.SelectedTab.Tag, Package)
+        Dim selectedPackage As Package = TryCast(If(tab, tabPlugins.SelectedTab).Tag, Package)
         If selectedPackage Is Nothing Then
             For Each package As Package In My.ProcessManager.Packages.Packages
                 If My.ProcessManager.UpdateManagers.ContainsKey(package) Then
@@ -215,7 +215,7 @@ Partial Public Class FormUpdater
             End Try
 
             Dim downloadFileInfo = New Braretix.Shared.Net.DownloadFileInfo(destination, New Uri(filepath), False)
-            Dim manager = New Braretix.Shared.Net.WebManager()
+            Dim manager = New Braretix.SmartInstall.Shared.Net.WebManager()
             manager.Files.Add(downloadFileInfo)
 
             Try
@@ -242,13 +242,13 @@ Partial Public Class FormUpdater
         item.SubItems.Add("")
         item.SubItems.Add("")
         Select Case SelectedTypeOfDisplay
-            Case DisplayType.AllItems
+            Case DisplayType.ShowAllFiles
                 lvwUpdates.Items.Add(item)
-            Case DisplayType.UpdatesAvailable
+            Case DisplayType.ShowFilesNeedingUpdate
                 If update.IsInstalled AndAlso Not update.IsUpToDate Then
                     lvwUpdates.Items.Add(item)
                 End If
-            Case DisplayType.InstalledItems
+            Case DisplayType.ShowInstalledFiles
                 If update.IsInstalled Then
                     lvwUpdates.Items.Add(item)
                 End If

@@ -115,7 +115,7 @@ Partial Public Class FormUpdater
             tab.Controls.Add(lvwUpdates)
             m_ManualChange = False
             m_LoadingUpdates = False
-            Await LoadUpdates()
+            Await LoadUpdates(tab)
         End If
     End Function
 #End Region

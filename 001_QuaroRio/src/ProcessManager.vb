@@ -416,6 +416,39 @@ Partial Public Class ProcessManager
 
     End Function
 
+    ''' <summary>
+    ''' Loads each package's catalogue (in the list's order) into a client manager, counts the
+    ''' installed updates that are out of date, and on a scheduled check selects those that the
+    ''' updater window would select.
+    ''' </summary>
+    Private Async Function FilterPackagesToDownload(ScheduledCheck As Boolean, filesToDisplay As DisplayType) As Task
+
+        UpdateManagers.Clear()
+        m_outdated_files_count = 0
+        ' A check with no display filter still needs the updates that are out of date.
+        Dim filter = If(filesToDisplay = DisplayType.NothingSelected, DisplayType.ShowFilesNeedingUpdate, filesToDisplay)
+
+        For Each package In Packages.Packages
+            ' Unselected packages are left out of "Show all files" only.
+            If filesToDisplay = DisplayType.ShowAllFiles AndAlso UnselectedPackages.Contains(package.Name) Then Continue For
+            If Not IO.File.Exists(package.FileName) Then Continue For
+            If package.Compressed Then Await DecompresPackage(package)
+
+            ' The catalogue's own link is where relative links of its updates start from.
+            Dim manager As New UpdateManager(True) With {.LocalFilePath = package.DownloadLink}
+            If Not manager.LoadXmlFromFile(package.FileName, filter) Then Continue For
+            UpdateManagers.Add(package, manager)
+
+            For Each update In manager.Groups.SelectMany(Function(g) g.Updates)
+                If update.IsInstalled AndAlso Not update.IsUpToDate Then
+                    m_outdated_files_count += 1
+                    If ScheduledCheck AndAlso update.AutoSelect Then SelectedUpdates.Add(update)
+                End If
+            Next
+        Next
+
+    End Function
+
     Private Async Function DecompresPackage(package As Braretix.SmartInstall.Shared.Updates.Package) As Task
 
         ' Because the performance score is still quite good use Deflate rather than a third-party alternative.  

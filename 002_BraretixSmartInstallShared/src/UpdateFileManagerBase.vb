@@ -56,9 +56,9 @@ Public MustInherit Class UpdateFileManagerBase
     ''' </summary>
     Protected Function GetCredentials()
         If Me.Package.AuthenticationRequired Then
-            Return New Net.NetworkCredential(Me.Package.AuthenticationUsername, Me.Package.AuthenticationPassword)
+            Return New System.Net.NetworkCredential(Me.Package.AuthenticationUsername, Me.Package.AuthenticationPassword)
         Else
-            Return New Net.NetworkCredential(String.Empty, String.Empty)
+            Return New System.Net.NetworkCredential(String.Empty, String.Empty)
         End If
     End Function
 #End Region

@@ -131,7 +131,7 @@ Public Class UriUpdateManager
         'Build transfert information
         Dim uriAddress As Uri = New Uri(GetUriAddressForUpdates())
 
-        Dim client As WebManager = New WebManager
+        Dim client As Net.WebManager = New Net.WebManager
 
         If Not Proxy Is Nothing Then
             client.Proxy = Proxy
@@ -227,7 +227,7 @@ Public Class UriUpdateManager
                 result = FileSystem.GetFullPath(result, Application.StartupPath)
 
                 If Not result.StartsWith("file:///") Then
-                    result = "file:///" & result
+                    result = New Uri(result).AbsoluteUri
                 End If
 
             Case Else

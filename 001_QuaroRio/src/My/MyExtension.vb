@@ -26,7 +26,7 @@ Namespace My
                 ' A closed modeless form is disposed, so a new instance replaces it rather than
                 ' reusing the dead one.
                 If m_FormUpdater Is Nothing OrElse m_FormUpdater.IsDisposed Then
-                    m_FormUpdater = New FormUpdater()
+                    m_FormUpdater = My.Forms.FormUpdater
                 End If
 
                 Return m_FormUpdater
@@ -37,10 +37,11 @@ Namespace My
         ''' Initialize and connect all forms
         ''' </summary>
         ''' <param name="formLauncher"></param>
+        <Runtime.CompilerServices.Extension()>
         Friend Sub SetForms(formLauncher As FormLauncher)
             ' Must run before ShowForm or SetBadgeOnIcon, which read these fields directly.
-            m_FormSettings = New FormSettings()
-            m_FormUpdater = New FormUpdater()
+            m_FormSettings = My.Forms.FormSettings
+            m_FormUpdater = My.Forms.FormUpdater
             m_FormLauncher = formLauncher
 
             ' Reading Handle forces both native windows to be created now, before either form is
@@ -56,7 +57,7 @@ Namespace My
         Friend ReadOnly Property FormSettings As FormSettings
             Get
                 If m_FormSettings Is Nothing OrElse m_FormSettings.IsDisposed Then
-                    m_FormSettings = New FormSettings()
+                    m_FormSettings = My.Forms.FormSettings
                 End If
 
                 Return m_FormSettings

@@ -143,7 +143,7 @@ Namespace Updates
             Return True
         End Function
 
-        Public Function GetAbsoluteDestinationFolder() As String
+        Public Overloads Function GetAbsoluteDestinationFolder() As String
             Return GetAbsoluteDestinationFolder(getTargetDestinationFolder())
         End Function
 
@@ -240,7 +240,7 @@ Namespace Updates
 
             fileInfo.SetFileSize(fdi.FileSize)
             ' check if already downloaded.
-            If IsFileAlreadyDownloaded(LocalFilePath, UpdateSize, LastWriteTime) Then
+            If IsFileAlreadyDownloaded(LocalFilePath, MyBase.UpdateSize, LastWriteTime) Then
                 ' A file already present and matching is kept rather than downloaded again.
                 fileInfo.OverwriteExistingFile = False
             End If
@@ -280,7 +280,7 @@ Namespace Updates
                     success = False
                 End If
 
-                If Uri.IsWellFormedUriString(DownloadLocation, UriKind.RelativeOrAbsolute) Then
+                If Uri.IsWellFormedUriString(ReadMeFileLocation, UriKind.RelativeOrAbsolute) Then
                     fileInfo = New DownloadFileInfo(LocalReadmePath, New Uri(ReadMeFileLocation), DownloadCredentials)
                 Else
                     fileInfo = New DownloadFileInfo(LocalReadmePath, New Uri(FileSystem.GetFullPath(ReadMeFileLocation, projectDirectory)), DownloadCredentials)
@@ -418,7 +418,7 @@ Namespace Updates
                 Dim localApb As ApbUpdate = DirectCast(localUpdate, ApbUpdate)
                 ' The NXE size is fetched from the server using the local update's link and
                 ' credentials.
-                Me.NxeSize = Braretix.Shared.Net.WebManager.GetRemoteFileSize(New UploadFileInfo(String.Empty, GetUriForFile(localApb.NxeDownloadLocation, projectDirectory), New System.Net.NetworkCredential(localApb.DownloadCredentials.UserName, localApb.DownloadCredentials.Password), False))
+                Me.NxeSize = Braretix.SmartInstall.Shared.Net.WebManager.GetRemoteFileSize(New UploadFileInfo(String.Empty, GetUriForFile(localApb.NxeDownloadLocation, projectDirectory), New System.Net.NetworkCredential(localApb.DownloadCredentials.UserName, localApb.DownloadCredentials.Password), False))
             End If
         End Sub
 

@@ -188,7 +188,7 @@ Namespace Updates
           success = False
         End If
 
-        If Uri.IsWellFormedUriString(DownloadLocation, UriKind.RelativeOrAbsolute) Then
+        If Uri.IsWellFormedUriString(ReadMeFileLocation, UriKind.RelativeOrAbsolute) Then
           fi = New DownloadFileInfo(LocalReadmePath, New Uri(ReadMeFileLocation), DownloadCredentials)
         Else
           fi = New DownloadFileInfo(LocalReadmePath, New Uri(FileSystem.GetFullPath(ReadMeFileLocation, projectDirectory)), DownloadCredentials)
@@ -286,14 +286,14 @@ Namespace Updates
 
       Dim singleFileLocalUpdate As SingleFileUpdate = CType(localUpdate, SingleFileUpdate)
 
-      UpdateSize = WebManager.GetRemoteFileSize( _
+      UpdateSize = Net.WebManager.GetRemoteFileSize( _
         New UploadFileInfo( _
           String.Empty, _
           GetUriForFile(singleFileLocalUpdate.DownloadLocation, projectDirectory), _
           New System.Net.NetworkCredential(singleFileLocalUpdate.DownloadCredentials.UserName, singleFileLocalUpdate.DownloadCredentials.Password), _
           False))
       If Not String.IsNullOrEmpty(singleFileLocalUpdate.ReadMeFileLocation) Then
-        ReadMeFileSize = WebManager.GetRemoteFileSize( _
+        ReadMeFileSize = Net.WebManager.GetRemoteFileSize( _
           New UploadFileInfo( _
             String.Empty, _
             GetUriForFile(singleFileLocalUpdate.ReadMeFileLocation, projectDirectory), _
@@ -476,7 +476,7 @@ Namespace Updates
 
       XmlTools.WriteValueAsElement("DownloadUserName", writer, SimpleEncryptionManager.SimpleEncrypt(Me.DownloadCredentials.UserName))
       XmlTools.WriteValueAsElement("DownloadPassword", writer, SimpleEncryptionManager.SimpleEncrypt(Me.DownloadCredentials.Password))
-      XmlTools.WriteValueAsElement("UpdateFileSize", writer, UpdateSize)
+      XmlTools.WriteValueAsElement("UpdateFileSize", writer, MyClass.UpdateSize)
       XmlTools.WriteValueAsElement("UpdateModificationDate", writer, LastWriteTime)
 
       If Me.IsLocalUpdateDefinition Then

@@ -72,7 +72,7 @@ Namespace Updates
             Try
                 writer = XmlWriter.Create(sb, settings)
             Catch ex As Exception
-                Return False
+                Return String.Empty
             End Try
             WriteXml(writer)
             Dim s As String = String.Empty
