@@ -8,6 +8,13 @@ dotnet build QuaroRio.sln -c Release -nologo -v q
 packages="$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')"
 runner="${packages%/}/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
 dlls=$(ls tests/*/bin/Release/net48/*Tests.dll)
+# The tests keep their user settings, registry, scheduled tasks and installed files in folders
+# of their own, away from the user's.
+HOME="$(mktemp -d)"
+TMPDIR="$(mktemp -d)"
+export HOME TMPDIR
+# The Task Scheduler stand-in, as the start command has it.
+export PATH="$PWD/stubs/schtasks/path:$PATH"
 if [ -n "${DISPLAY:-}" ]; then
     mono "$runner" $dlls -noshadow -parallel none "$@"
 else
