@@ -1,6 +1,7 @@
 #!/usr/bin/env bash
-# The update-server stand-in: serves www/ (the package list, the packages' catalogues, the update
-# files, a readme and the EULA) on 127.0.0.1:PORT in the foreground.   Usage: serve.sh PORT
+# The update-server stand-in: serves a copy of www/ (the package list, the packages' catalogues, the
+# update files, a readme and the EULA), made in the temporary folder, on 127.0.0.1:PORT in the
+# foreground.   Usage: serve.sh PORT
 # First it builds what the catalogues link (Installer.exe, Viewer.dll 1.0.0.0 and 1.1.0.0), writes
 # the catalogues from catalogues/ with the server's address and the files' sizes filled in (Tools
 # raw-deflated, as a Compressed package), and lays out this machine's "installed" state:
@@ -10,12 +11,14 @@
 set -euo pipefail
 port=${1:?usage: serve.sh PORT}
 here=$(cd "$(dirname "$0")" && pwd)
-www=$here/www
+www=${TMPDIR:-/tmp}/quarorio-www-$port
+rm -rf "$www"
+cp -r "$here/www" "$www"
 base=http://127.0.0.1:$port
 installed=${TMPDIR:-/tmp}/quarorio-demo
 
 build() { dotnet build "$@" -c Release -nologo -v q; }
-build "$here/../Installer/Installer.vbproj"
+[ -f "$here/../Installer/bin/Release/net48/Installer.exe" ] || build "$here/../Installer/Installer.vbproj"
 cp "$here/../Installer/bin/Release/net48/Installer.exe" "$www/files/"
 for version in 1.0.0.0 1.1.0.0; do
     [ -f "$here/Viewer/bin/$version/Viewer.dll" ] || build "$here/Viewer/Viewer.vbproj" -p:Version=$version -o "$here/Viewer/bin/$version"
