@@ -66,6 +66,8 @@ Partial Public Class FormUpdater
 
 #Region "Managment of tabs"
     Private Async Function DisplayTabs() As Task
+        ' The list view is on the selected tab: back to the first one before the others go.
+        tabPlugins.SelectedIndex = 0
         'Delete all the tab pages except the first one (All)
         For i As Integer = tabPlugins.TabPages.Count - 1 To 1 Step -1
             tabPlugins.TabPages.RemoveAt(i)

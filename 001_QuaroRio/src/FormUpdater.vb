@@ -249,20 +249,22 @@ Partial Public Class FormUpdater
         End Select
     End Sub
 
-    Private Async Sub OpenDownloadFolderToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles OpenDownloadFolderToolStripMenuItem.Click
-        If lvwUpdates.SelectedItems.Count = 0 Then Return
-        Process.Start(Await My.ProcessManager.GetOrCreateWorkingDir(CType(lvwUpdates.SelectedItems(0).Tag, Braretix.SmartInstall.Shared.Updates.UpdateBase).UpdateName))
-    End Sub
-
-    Private Sub OpenDestinationFolderToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles OpenDestinationFolderToolStripMenuItem.Click
-        If lvwUpdates.SelectedItems.Count = 0 Then Return
+    Private Async Sub OpenFolder_Click(sender As Object, e As EventArgs) Handles OpenDownloadFolderToolStripMenuItem.Click, OpenDestinationFolderToolStripMenuItem.Click, OpenRootDownloadFolderToolStripMenuItem.Click
         ' Late bound, so that XIF and APB updates give their own LonWorks folder.
-        Dim update As Object = lvwUpdates.SelectedItems(0).Tag
-        If TypeOf update Is Braretix.SmartInstall.Shared.Updates.VersionedFileUpdate Then Process.Start(update.GetAbsoluteDestinationFolder())
-    End Sub
-
-    Private Async Sub OpenRootDownloadFolderToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles OpenRootDownloadFolderToolStripMenuItem.Click
-        Process.Start(Await My.ProcessManager.GetOrCreateWorkingDir())
+        Dim update As Object = If(lvwUpdates.SelectedItems.Count = 0, Nothing, lvwUpdates.SelectedItems(0).Tag)
+        Try
+            If sender Is OpenRootDownloadFolderToolStripMenuItem Then
+                Process.Start(Await My.ProcessManager.GetOrCreateWorkingDir())
+            ElseIf update Is Nothing Then
+                Return
+            ElseIf sender Is OpenDownloadFolderToolStripMenuItem Then
+                Process.Start(Await My.ProcessManager.GetOrCreateWorkingDir(update.UpdateName))
+            ElseIf TypeOf update Is Braretix.SmartInstall.Shared.Updates.VersionedFileUpdate Then
+                Process.Start(update.GetAbsoluteDestinationFolder())
+            End If
+        Catch ex As Exception
+            Braretix.Shared.Runtime.ErrorManager.LogError(ex)
+        End Try
     End Sub
 
     Private Sub AboutToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles AboutToolStripMenuItem.Click

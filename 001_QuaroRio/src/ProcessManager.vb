@@ -440,6 +440,10 @@ Partial Public Class ProcessManager
             UpdateManagers.Add(package, manager)
 
             For Each update In manager.Groups.SelectMany(Function(g) g.Updates)
+                ' The file's place in the working folder, where DownloadUpdates puts it, so that
+                ' IsUpdateDownloaded finds a file downloaded before this check.
+                Dim singleFile = TryCast(update, SingleFileUpdate)
+                If singleFile IsNot Nothing Then singleFile.LocalFilePath = IO.Path.Combine(Await GetWorkingDir(update.UpdateName), GetLocalFileNameFromDownloadLink(singleFile.DownloadLocation))
                 If update.IsInstalled AndAlso Not update.IsUpToDate Then
                     m_outdated_files_count += 1
                     If ScheduledCheck AndAlso update.AutoSelect Then SelectedUpdates.Add(update)

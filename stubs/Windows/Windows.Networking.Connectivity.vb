@@ -54,9 +54,20 @@ Namespace Windows.Networking.Connectivity
     Public Class ConnectionProfile
 
         Private ReadOnly m_Interface As NetworkInterface
+        Private ReadOnly m_Level As NetworkConnectivityLevel?
+        Private ReadOnly m_Cost As ConnectionCost
 
         Friend Sub New(networkInterface As NetworkInterface)
             m_Interface = networkInterface
+        End Sub
+
+        ''' <summary>
+        ''' A connection of the given level and cost (metered when Fixed or Variable), as Windows
+        ''' can report it; used by the tests.
+        ''' </summary>
+        Public Sub New(level As NetworkConnectivityLevel, costType As NetworkCostType)
+            m_Level = level
+            m_Cost = New ConnectionCost(costType, False, False)
         End Sub
 
         ''' <summary>
@@ -65,6 +76,7 @@ Namespace Windows.Networking.Connectivity
         ''' is never given.
         ''' </summary>
         Public Function GetNetworkConnectivityLevel() As NetworkConnectivityLevel
+            If m_Level.HasValue Then Return m_Level.Value
             If HasGateway(m_Interface) Then Return NetworkConnectivityLevel.InternetAccess
             If m_Interface.GetIPProperties().UnicastAddresses.Count > 0 Then Return NetworkConnectivityLevel.LocalAccess
             Return NetworkConnectivityLevel.None
@@ -74,7 +86,7 @@ Namespace Windows.Networking.Connectivity
         ''' Not metered, never roaming nor over a data limit: this system keeps no such flags.
         ''' </summary>
         Public Function GetConnectionCost() As ConnectionCost
-            Return New ConnectionCost(NetworkCostType.Unrestricted, False, False)
+            Return If(m_Cost, New ConnectionCost(NetworkCostType.Unrestricted, False, False))
         End Function
 
         Friend Shared Function HasGateway(networkInterface As NetworkInterface) As Boolean

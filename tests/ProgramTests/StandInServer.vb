@@ -65,16 +65,24 @@ Public NotInheritable Class StandInServer
     End Property
 
     Private Shared Function FindRepositoryRoot() As String
-        Dim folder = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
+        Dim folder = New DirectoryInfo(Path.GetDirectoryName(GetType(StandInServer).Assembly.Location))
         Do Until File.Exists(Path.Combine(folder.FullName, "QuaroRio.sln"))
             folder = folder.Parent
         Loop
         Return folder.FullName
     End Function
 
+    ''' <summary>
+    ''' Ends the program's forms (and so its tray icon) on their own thread before the run ends.
+    ''' </summary>
     Public Sub Dispose() Implements IDisposable.Dispose
         SyncLock m_Lock
             If m_Process IsNot Nothing AndAlso Not m_Process.HasExited Then m_Process.Kill()
+            If Launcher IsNot Nothing Then Ui.Run(Function()
+                                                      Launcher.Dispose()
+                                                      Application.ExitThread()
+                                                      Return Task.CompletedTask
+                                                  End Function)
         End SyncLock
     End Sub
 
