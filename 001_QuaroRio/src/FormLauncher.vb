@@ -145,6 +145,8 @@ Public Class FormLauncher
     End Function
 
     Private Sub FormUpdater_QuitToolStripMenuItem_Click(sender As Object, e As EventArgs)
+        ' Mono ignores Close on a disabled form, and the designer disables this one.
+        Me.Enabled = True
         Me.Close()
     End Sub
 
@@ -154,6 +156,7 @@ Public Class FormLauncher
 
     Private Sub QuitToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles QuitToolStripMenuItem.Click
 
+        Me.Enabled = True
         Me.Close()
 
     End Sub
