@@ -145,9 +145,7 @@ Public Class FormLauncher
     End Function
 
     Private Sub FormUpdater_QuitToolStripMenuItem_Click(sender As Object, e As EventArgs)
-        ' Mono ignores Close on a disabled form, and the designer disables this one.
-        Me.Enabled = True
-        Me.Close()
+        QuitToolStripMenuItem_Click(sender, e)
     End Sub
 
     Private Sub NetworkCheangedHandler()
@@ -156,6 +154,7 @@ Public Class FormLauncher
 
     Private Sub QuitToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles QuitToolStripMenuItem.Click
 
+        ' Mono ignores Close on a disabled form, and the designer disables this one.
         Me.Enabled = True
         Me.Close()
 

@@ -25,7 +25,7 @@ Public Class WinApiGateway
         RaiseEvent NetworkStatusChanged(Nothing, New NetworkStateChangeEventArgs(GetNetworkAvailibility()))
     End Sub
 
-    Public Shared Function GetNetworkAvailibility() As NetworkAvailibility
+    Private Shared Function GetNetworkAvailibility() As NetworkAvailibility
         If m_ConnectionProfile Is Nothing Then Return NetworkAvailibility.Unavailable
         Select Case m_ConnectionProfile.GetNetworkConnectivityLevel()
             Case NetworkConnectivityLevel.InternetAccess
@@ -37,24 +37,29 @@ Public Class WinApiGateway
         End Select
     End Function
 
-    Private Shared Function IsMetered() As Boolean
-        Dim cost As ConnectionCost = m_ConnectionProfile?.GetConnectionCost()
-        Return cost IsNot Nothing AndAlso (cost.Roaming OrElse cost.OverDataLimit OrElse
+    ''' <summary>
+    ''' A network is needed, and a metered one only where the setting allows it.
+    ''' </summary>
+    Private Shared Function IsPermitted(allowedOnMetered As Boolean) As Boolean
+        If GetNetworkAvailibility() = NetworkAvailibility.Unavailable Then Return False
+        Dim cost As ConnectionCost = m_ConnectionProfile.GetConnectionCost()
+        Dim metered = cost IsNot Nothing AndAlso (cost.Roaming OrElse cost.OverDataLimit OrElse
             cost.NetworkCostType = NetworkCostType.Fixed OrElse cost.NetworkCostType = NetworkCostType.Variable)
+        Return allowedOnMetered OrElse Not metered
     End Function
 
     ''' <summary>
     ''' A check needs a network, and a metered one only where CheckUpdatesOnMeteredWifi allows it.
     ''' </summary>
     Public Shared Async Function IsCheckingPermitted() As Task(Of Boolean)
-        Return GetNetworkAvailibility() <> NetworkAvailibility.Unavailable AndAlso (My.Settings.CheckUpdatesOnMeteredWifi OrElse Not IsMetered())
+        Return IsPermitted(My.Settings.CheckUpdatesOnMeteredWifi)
     End Function
 
     ''' <summary>
     ''' A download needs a network, and a metered one only where DownloadUpdatesOnMeteredWifi allows it.
     ''' </summary>
     Public Shared Async Function IsDownloadPermitted() As Task(Of Boolean)
-        Return GetNetworkAvailibility() <> NetworkAvailibility.Unavailable AndAlso (My.Settings.DownloadUpdatesOnMeteredWifi OrElse Not IsMetered())
+        Return IsPermitted(My.Settings.DownloadUpdatesOnMeteredWifi)
     End Function
 
     ''' <summary>

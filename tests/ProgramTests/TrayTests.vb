@@ -81,6 +81,22 @@ Public Class TrayTests
         SetNetwork(Windows.Networking.Connectivity.NetworkConnectivityLevel.InternetAccess, Windows.Networking.Connectivity.NetworkCostType.Unrestricted)
     End Function
 
+    ''' <summary>
+    ''' Runs a scheduled-check case on the UI thread after PrepareScheduledCheck, then puts the
+    ''' settings and the updater window back.
+    ''' </summary>
+    Private Shared Sub RunScheduledCheck(work As Func(Of Task))
+        Dim before = SaveSettings()
+        Try
+            Ui.Run(Async Function()
+                       Await PrepareScheduledCheck()
+                       Await work()
+                   End Function)
+        Finally
+            Ui.Run(Function() RestoreUpdater(before))
+        End Try
+    End Sub
+
     Private Shared Sub SetNetwork(level As Windows.Networking.Connectivity.NetworkConnectivityLevel, cost As Windows.Networking.Connectivity.NetworkCostType)
         QuaroRio.WinApiGateway.SetCurrentConnectionProfile(New Windows.Networking.Connectivity.ConnectionProfile(level, cost))
     End Sub
@@ -145,30 +161,22 @@ Public Class TrayTests
     ''' </summary>
     <Fact>
     Public Sub TimerTick_OnlyNotify_ShowsBalloonAndBadge()
-        Dim before = SaveSettings()
-        Try
-            Ui.Run(Async Function()
-                       Await PrepareScheduledCheck()
-                       Settings.CheckUpdates = Braretix.SmartInstall.Shared.BraretixSetting.CheckUpdateMode.Automatic
-                       Settings.AutomaticUpdateMode = Braretix.SmartInstall.Shared.BraretixSetting.AutomaticUpdateMode.AskBeforeInstall
-                       Settings.ShownNotifications = "stale"
-                       QuaroRio.My.MyExtension.SetBadgeOnIcon(False)
+        RunScheduledCheck(Async Function()
+                              Settings.CheckUpdates = Braretix.SmartInstall.Shared.BraretixSetting.CheckUpdateMode.Automatic
+                              Settings.AutomaticUpdateMode = Braretix.SmartInstall.Shared.BraretixSetting.AutomaticUpdateMode.AskBeforeInstall
+                              Settings.ShownNotifications = "stale"
+                              QuaroRio.My.MyExtension.SetBadgeOnIcon(False)
 
-                       CallPrivate(StandInServer.Launcher, "TimerCheckUpdates_Tick", Nothing, EventArgs.Empty)
-                       Await Ui.WaitUntil(Function() BalloonText() IsNot Nothing)
+                              CallPrivate(StandInServer.Launcher, "TimerCheckUpdates_Tick", Nothing, EventArgs.Empty)
+                              Await Ui.WaitUntil(Function() BalloonText() IsNot Nothing)
 
-                       Assert.StartsWith("New updates are available for downloading and installation.", BalloonText())
-                       Dim viewer = Manager.SelectedUpdates.Single()
-                       Assert.Equal("Demo Viewer", viewer.UpdateName)
-                       Assert.Equal(viewer.GetVersionedHash(), Settings.ShownNotifications)
-                       Assert.True(IsRed(StandInServer.Launcher.NotifyIcon1.Icon))
-                       Assert.True(IsRed(StandInServer.Updater.Icon))
-                   End Function)
-        Finally
-            Ui.Run(Async Function()
-                       Await RestoreUpdater(before)
-                   End Function)
-        End Try
+                              Assert.StartsWith("New updates are available for downloading and installation.", BalloonText())
+                              Dim viewer = Manager.SelectedUpdates.Single()
+                              Assert.Equal("Demo Viewer", viewer.UpdateName)
+                              Assert.Equal(viewer.GetVersionedHash(), Settings.ShownNotifications)
+                              Assert.True(IsRed(StandInServer.Launcher.NotifyIcon1.Icon))
+                              Assert.True(IsRed(StandInServer.Updater.Icon))
+                          End Function)
     End Sub
 
     ''' <summary>
@@ -208,30 +216,22 @@ Public Class TrayTests
     ''' </summary>
     <Fact>
     Public Sub ScheduledCheck_DoNotRepeat_ShowsUpdateOnce()
-        Dim before = SaveSettings()
-        Try
-            Ui.Run(Async Function()
-                       Await PrepareScheduledCheck()
-                       Settings.AutomaticUpdateMode = Braretix.SmartInstall.Shared.BraretixSetting.AutomaticUpdateMode.AskBeforeInstall
-                       Settings.ShownNotifications = ""
-                       Settings.DoNotRemindForDeferredUpdates = True
-                       Await CType(CallPrivate(StandInServer.Launcher, "CheckUpdates"), Task)
-                       Assert.NotNull(BalloonText())
+        RunScheduledCheck(Async Function()
+                              Settings.AutomaticUpdateMode = Braretix.SmartInstall.Shared.BraretixSetting.AutomaticUpdateMode.AskBeforeInstall
+                              Settings.ShownNotifications = ""
+                              Settings.DoNotRemindForDeferredUpdates = True
+                              Await CType(CallPrivate(StandInServer.Launcher, "CheckUpdates"), Task)
+                              Assert.NotNull(BalloonText())
 
-                       For Each doNotRepeat In {True, False}
-                           Settings.DoNotRemindForDeferredUpdates = doNotRepeat
-                           CheckedDays.Clear()
-                           CloseBalloons()
-                           Await CType(CallPrivate(StandInServer.Launcher, "CheckUpdates"), Task)
-                           Assert.Single(CheckedDays)
-                           Assert.Equal(Not doNotRepeat, BalloonText() IsNot Nothing)
-                       Next
-                   End Function)
-        Finally
-            Ui.Run(Async Function()
-                       Await RestoreUpdater(before)
-                   End Function)
-        End Try
+                              For Each doNotRepeat In {True, False}
+                                  Settings.DoNotRemindForDeferredUpdates = doNotRepeat
+                                  CheckedDays.Clear()
+                                  CloseBalloons()
+                                  Await CType(CallPrivate(StandInServer.Launcher, "CheckUpdates"), Task)
+                                  Assert.Single(CheckedDays)
+                                  Assert.Equal(Not doNotRepeat, BalloonText() IsNot Nothing)
+                              Next
+                          End Function)
     End Sub
 
     ''' <summary>
@@ -239,30 +239,22 @@ Public Class TrayTests
     ''' </summary>
     <Fact>
     Public Sub ScheduledCheck_Skipped()
-        Dim before = SaveSettings()
-        Try
-            Ui.Run(Async Function()
-                       Await PrepareScheduledCheck()
-                       Settings.CheckUpdates = Braretix.SmartInstall.Shared.BraretixSetting.CheckUpdateMode.Disabled
-                       CallPrivate(StandInServer.Launcher, "TimerCheckUpdates_Tick", Nothing, EventArgs.Empty)
-                       Assert.Empty(CheckedDays)
+        RunScheduledCheck(Async Function()
+                              Settings.CheckUpdates = Braretix.SmartInstall.Shared.BraretixSetting.CheckUpdateMode.Disabled
+                              CallPrivate(StandInServer.Launcher, "TimerCheckUpdates_Tick", Nothing, EventArgs.Empty)
+                              Assert.Empty(CheckedDays)
 
-                       Settings.CheckUpdates = Braretix.SmartInstall.Shared.BraretixSetting.CheckUpdateMode.Automatic
-                       Settings.AutomaticUpdateMode = Braretix.SmartInstall.Shared.BraretixSetting.AutomaticUpdateMode.AskBeforeInstall
-                       QuaroRio.WinApiGateway.SetCurrentConnectionProfile(Nothing)
-                       Await CType(CallPrivate(StandInServer.Launcher, "CheckUpdates"), Task)
-                       Assert.Empty(CheckedDays)
+                              Settings.CheckUpdates = Braretix.SmartInstall.Shared.BraretixSetting.CheckUpdateMode.Automatic
+                              Settings.AutomaticUpdateMode = Braretix.SmartInstall.Shared.BraretixSetting.AutomaticUpdateMode.AskBeforeInstall
+                              QuaroRio.WinApiGateway.SetCurrentConnectionProfile(Nothing)
+                              Await CType(CallPrivate(StandInServer.Launcher, "CheckUpdates"), Task)
+                              Assert.Empty(CheckedDays)
 
-                       CheckedDays.Add(DateTime.Now.ToShortDateString())
-                       SetNetwork(Windows.Networking.Connectivity.NetworkConnectivityLevel.InternetAccess, Windows.Networking.Connectivity.NetworkCostType.Unrestricted)
-                       Await CType(CallPrivate(StandInServer.Launcher, "CheckUpdates"), Task)
-                       Assert.Null(BalloonText())
-                   End Function)
-        Finally
-            Ui.Run(Async Function()
-                       Await RestoreUpdater(before)
-                   End Function)
-        End Try
+                              CheckedDays.Add(DateTime.Now.ToShortDateString())
+                              SetNetwork(Windows.Networking.Connectivity.NetworkConnectivityLevel.InternetAccess, Windows.Networking.Connectivity.NetworkCostType.Unrestricted)
+                              Await CType(CallPrivate(StandInServer.Launcher, "CheckUpdates"), Task)
+                              Assert.Null(BalloonText())
+                          End Function)
     End Sub
 
     ''' <summary>
