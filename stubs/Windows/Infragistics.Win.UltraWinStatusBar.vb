@@ -181,9 +181,12 @@ Namespace Infragistics.Win.UltraWinStatusBar
         Friend Sub ShowSettings()
             If m_Item Is Nothing Then Return
             m_Item.Text = If(Me.Style = PanelStyle.Progress, Me.ProgressBarInfo.FormatLabel(), m_Text)
+            Dim shownChanged As Boolean = m_Item.Available <> m_Visible
             m_Item.Available = m_Visible
             m_Item.AutoSize = Me.SizingMode <> PanelSizingMode.Fixed
             If Not m_Item.AutoSize Then m_Item.Width = m_Width
+            ' Mono's status strip places an item that is shown or hidden only when laid out again.
+            If shownChanged Then m_Item.Owner?.PerformLayout()
             m_Item.Invalidate()
         End Sub
 
