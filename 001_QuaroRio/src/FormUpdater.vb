@@ -47,6 +47,8 @@ Partial Public Class FormUpdater
 
     Public Sub New()
         InitializeComponent()
+        ' The window starts not maximised: only the maximise button shows.
+        ButtonRestore.Visible = False
         m_ReadmeFont = New Font(lvwUpdates.Font, FontStyle.Underline)
         cboTypeOfDisplay.SelectedIndex = 0
         LabelTitle.Text = My.ApplicationName
