@@ -16,7 +16,7 @@ Public Module AsyncExtensions
         ' Exited is raised only when EnableRaisingEvents is True.
         process.EnableRaisingEvents = True
         AddHandler process.Exited, Sub(sender, args) tcs.TrySetResult(Nothing)
-        If cancellationToken <> Threading.CancellationToken.None Then cancellationToken.Register(Sub() tcs.SetCanceled())
+        If cancellationToken <> Threading.CancellationToken.None Then cancellationToken.Register(Sub() tcs.TrySetCanceled())
         ' Checking again after subscribing covers an exit that happened before the handler was
         ' attached.
         Return IIf(process.HasExited, Task.FromResult(True), tcs.Task)

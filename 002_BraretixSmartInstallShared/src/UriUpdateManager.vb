@@ -88,6 +88,7 @@ Public Class UriUpdateManager
             End If
 
         Catch ex As Exception
+            manager = Nothing
             ErrorManager.LogError(ex)
         End Try
 
@@ -128,24 +129,25 @@ Public Class UriUpdateManager
     ''' --------------------------------------------------------------------------
     Private Function UploadFile(ByVal localFileName As String) As Boolean
 
-        'Build transfert information
-        Dim uriAddress As Uri = New Uri(GetUriAddressForUpdates())
-
-        Dim client As Net.WebManager = New Net.WebManager
-
-        If Not Proxy Is Nothing Then
-            client.Proxy = Proxy
-        End If
-
-        Dim file As UploadFileInfo = New UploadFileInfo(localFileName, uriAddress, GetCredentials(), True)
-        file.CreateFolder = True
-
-        client.Files.Add(file)
-
         Dim hasFailed As Boolean = False
 
-        ' Transfer errors are logged and reported as False instead of propagating.
+        ' A link that is no valid address, like a transfer error, is logged and reported as False
+        ' instead of propagating.
         Try
+
+            'Build transfert information
+            Dim uriAddress As Uri = New Uri(GetUriAddressForUpdates())
+
+            Dim client As Net.WebManager = New Net.WebManager
+
+            If Not Proxy Is Nothing Then
+                client.Proxy = Proxy
+            End If
+
+            Dim file As UploadFileInfo = New UploadFileInfo(localFileName, uriAddress, GetCredentials(), True)
+            file.CreateFolder = True
+
+            client.Files.Add(file)
 
             'Upload the file
             client.StartTransferSync()

@@ -67,6 +67,45 @@ Public Class DownloadTests
         Assert.Equal({"app!", "about app", "old", "nxe", "about dev"}, web.Files.Select(Function(f) File.ReadAllText(f.LocalFileName)))
     End Sub
 
+    ''' <summary>
+    ''' A link that is no absolute address is taken from the catalogue's folder, whatever form the
+    ''' update's other links have.
+    ''' </summary>
+    <Fact>
+    Public Sub RelativeLinksAreTakenFromTheCataloguesFolder()
+        m_Folder.File("files/about.txt", "about")
+        m_Folder.File("files/doc_1.0.txt", "doc")
+        m_Folder.File("files/dev_2.1.apb", "apb")
+        m_Folder.File("files/dev_2.1.nxe", "nxe")
+        m_Folder.File("files/dev.txt", "about dev")
+        m_Server.Files("app_1.5.0.bin") = "app!"
+        Dim manager As UpdateManager = LoadCatalogue(
+            <Groups><Group Name="G"><Updates>
+                <Update Type="VerFile">
+                    <UpdateName>App</UpdateName>
+                    <DownloadLink><%= m_Server.BaseUri %>app_1.5.0.bin</DownloadLink>
+                    <ReadMeFileLocation>files/about.txt</ReadMeFileLocation>
+                </Update>
+                <Update Type="VerFile">
+                    <UpdateName>Doc</UpdateName>
+                    <DownloadLink>files/doc_1.0.txt</DownloadLink>
+                </Update>
+                <Update Type="APB">
+                    <UpdateName>Device</UpdateName>
+                    <DownloadLink>files/dev_2.1.apb</DownloadLink>
+                    <NxeDownloadLink>files/dev_2.1.nxe</NxeDownloadLink>
+                    <ReadMeFileLocation>files/dev.txt</ReadMeFileLocation>
+                </Update>
+            </Updates></Group></Groups>)
+
+        Dim web As New WebManager()
+        For Each update As DownloadableUpdate In manager.Groups(0).Updates
+            Assert.True(update.SetupDownload(web, m_Folder.File("download/" & update.UpdateName), m_Folder.Path))
+        Next
+        web.StartTransferSync()
+        Assert.Equal({"app!", "about", "doc", "apb", "nxe", "about dev"}, web.Files.Select(Function(f) File.ReadAllText(f.LocalFileName)))
+    End Sub
+
     <Fact>
     Public Async Function TransferAsyncReportsProgressAndGoesOnAfterAnError() As Task
         m_Server.Files("a.bin") = New String("a"c, 3000)

@@ -108,4 +108,40 @@ Public Class InstallTests
         Assert.False(Directory.Exists(m_Folder.File("Outside")))
     End Sub
 
+    ''' <summary>
+    ''' A Setup update waits for its program; the install's cancel, pressed once it is over, changes
+    ''' nothing.
+    ''' </summary>
+    <Fact>
+    Public Async Function SetupInstallWaitsForItsProgramAndALateCancelIsHarmless() As Task
+        Dim setup As New SetupUpdate With {.LocalFilePath = "/bin/sleep", .CallArguments = "0.5"}
+        Using cancel As New Threading.CancellationTokenSource()
+            Dim started = DateTime.Now
+            Assert.True(Await setup.InstallAsync(cancel.Token))
+            Assert.True(DateTime.Now - started >= TimeSpan.FromSeconds(0.4))
+            cancel.Cancel()
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' A Setup update whose version is read through a regex from a key that doesn't exist (the
+    ''' program isn't installed) reports 0.0; one with no key at all is still written to a catalogue.
+    ''' </summary>
+    <Fact>
+    Public Sub SetupUpdateWithoutItsRegistryKeyIsNotInstalledAndStillSaves()
+        Dim manager As UpdateManager = LoadCatalogue(
+            <Groups><Group Name="G"><Updates><Update Type="Setup">
+                <UpdateName>Tool</UpdateName>
+                <IsActive>True</IsActive>
+                <ServerVersion>2.0</ServerVersion>
+                <RegistryKeyName>HKEY_CURRENT_USER\Software\LibraryTests\NotInstalled</RegistryKeyName>
+                <RegistryValueName>/regex=DisplayName:Tool (?&lt;Version&gt;[\d.]+)</RegistryValueName>
+            </Update></Updates></Group></Groups>)
+        Dim tool = DirectCast(manager.Update("Tool"), SetupUpdate)
+        Assert.Equal("0.0", tool.GetVersionInfo())
+
+        manager.Groups(0).AddUpdate(New SetupUpdate With {.UpdateName = "New", .Active = True, .ServerVersion = New Version(1, 0)})
+        Assert.Contains("<UpdateName>New</UpdateName>", manager.GetXml())
+    End Sub
+
 End Class

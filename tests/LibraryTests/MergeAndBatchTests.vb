@@ -58,13 +58,15 @@ Public Class MergeAndBatchTests
             </Updates></Group></Groups>)
         Dim batch As String = m_Folder.File("batch/install.bat")
         Dim up As String = ".." & Path.DirectorySeparatorChar
+        ' A copy of the smart installer adds nothing either.
+        Dim updates As New List(Of UpdateBase)(manager.Groups(0).Updates) From {manager.Update("Smart").Clone()}
 
-        Assert.True(UpdateManager.GenerateInstallBatchFile(manager.Groups(0).Updates, batch))
+        Assert.True(UpdateManager.GenerateInstallBatchFile(updates, batch))
 
         Dim lines As String() = File.ReadAllLines(batch).Where(Function(l) l <> "" AndAlso Not l.StartsWith("echo")).ToArray()
         Assert.Equal({"@echo off",
                       $"md ""{up}installed""",
-                      $"copy /A /Y ""{up}download{Path.DirectorySeparatorChar}app_1.5.0.bin""  ""{up}installed""",
+                      $"copy /B /Y ""{up}download{Path.DirectorySeparatorChar}app_1.5.0.bin""  ""{up}installed""",
                       $"""{up}download{Path.DirectorySeparatorChar}setup.exe"" /quiet",
                       "PAUSE"}, lines)
 

@@ -57,6 +57,24 @@ Public Class PackageListTests
                      reread.Packages.Select(Function(p) $"{p.Name}|{p.LocationType}|{p.DownloadLink}|{p.Order}|{p.Compressed}|{p.AuthenticationRequired}|{p.LocationDependencies}"))
     End Sub
 
+    ''' <summary>
+    ''' Each package is downloaded to a file of its own; one that the server doesn't have fails the
+    ''' download, and no error page stands in for its file.
+    ''' </summary>
+    <Fact>
+    Public Async Function PackagesAreDownloadedAndAMissingOneFailsTheDownload() As Task
+        Using server As New TestServer(), list As PackageListManaged = PackageListManaged.FromXml(
+                <Packages>
+                    <Package><Name>A</Name><DownloadLink><%= server.BaseUri %>a.pkg</DownloadLink></Package>
+                    <Package><Name>B</Name><DownloadLink><%= server.BaseUri %>b.pkg</DownloadLink></Package>
+                </Packages>.ToString())
+            server.Files("a.pkg") = "package a"
+            Await Assert.ThrowsAnyAsync(Of Exception)(Function() list.DownloadCompressedPackages())
+            Assert.Equal("package a", IO.File.ReadAllText(list.Packages(0).FileName))
+            Assert.False(IO.File.Exists(list.Packages(1).FileName))
+        End Using
+    End Function
+
     <Fact>
     Public Sub PackageListWithoutPackagesOrWithAnUnreadableMaintenanceFlagIsRejected()
         Assert.Throws(Of Xml.XmlException)(Function() PackageListManaged.FromXml("<Catalogue/>"))

@@ -74,6 +74,45 @@ Public NotInheritable Class TestServer
 
 End Class
 
+''' <summary>
+''' An FTP server (pyftpdlib, of the system's python3) on 127.0.0.1 at a free port, serving a folder
+''' with anonymous write access.
+''' </summary>
+Public NotInheritable Class FtpServer
+    Implements IDisposable
+
+    Private ReadOnly m_Process As Diagnostics.Process
+
+    Public Sub New(folder As String)
+        Dim probe As New Sockets.TcpListener(IPAddress.Loopback, 0)
+        probe.Start()
+        Dim port As Integer = DirectCast(probe.LocalEndpoint, IPEndPoint).Port
+        probe.Stop()
+        Me.BaseUri = $"ftp://127.0.0.1:{port}/"
+        m_Process = Diagnostics.Process.Start(New Diagnostics.ProcessStartInfo("/usr/bin/python3", $"-m pyftpdlib -i 127.0.0.1 -p {port} -w -d ""{folder}""") With {
+                                              .UseShellExecute = False, .RedirectStandardError = True})
+        m_Process.BeginErrorReadLine()
+        Dim deadline As Date = DateTime.Now.AddSeconds(30)
+        Do
+            Try
+                Using New Sockets.TcpClient("127.0.0.1", port)
+                End Using
+                Exit Do
+            Catch ex As Sockets.SocketException When DateTime.Now < deadline AndAlso Not m_Process.HasExited
+                Threading.Thread.Sleep(100)
+            End Try
+        Loop
+    End Sub
+
+    Public ReadOnly Property BaseUri As String
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        m_Process.Kill()
+        m_Process.WaitForExit()
+    End Sub
+
+End Class
+
 Public Module Catalogues
 
     ''' <summary>
@@ -87,7 +126,7 @@ Public Module Catalogues
     ''' One update of each type in two groups. "App" depends on "setup tool" (names match ignoring
     ''' case) and on an update that does not exist; "Old Doc" is inactive. Only the Generic updates
     ''' are installed: their version is the literal VersionParameters, "Gen Old" 1.0 behind its
-    ''' server version 2.0, "Gen New" 3.0 not.
+    ''' server version 2.0, "Gen New" 3.0 not. "Plain" has a Type that the catalogue doesn't load.
     ''' </summary>
     Public Function SampleCatalogue() As XElement
         Dim nowhere As String = "{tmp}/LibraryTests-nowhere"
@@ -119,6 +158,10 @@ Public Module Catalogues
                                <UpdateName>Old Doc</UpdateName>
                                <IsActive>False</IsActive>
                                <LookupFolder><%= nowhere %></LookupFolder>
+                           </Update>
+                           <Update Type="Any">
+                               <UpdateName>Plain</UpdateName>
+                               <IsActive>True</IsActive>
                            </Update>
                        </Updates>
                    </Group>

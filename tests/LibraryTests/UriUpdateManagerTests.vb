@@ -40,13 +40,32 @@ Public Class UriUpdateManagerTests
         Assert.Equal(expected, fetched.GetXml())
     End Sub
 
+    ''' <summary>
+    ''' Published to an FTP server, in its root or in folders made on the way, the catalogue is
+    ''' fetched back the same.
+    ''' </summary>
+    <Fact>
+    Public Sub CataloguePublishedOverFtpIsFetchedBack()
+        Dim manager As UpdateManager = LoadCatalogue(SampleCatalogue())
+        Dim expected As String = manager.GetXml()
+        Using server As New FtpServer(Directory.CreateDirectory(m_Folder.File("ftp")).FullName)
+            For Each link As String In {"catalogue.xml", "a/b/catalogue.xml"}
+                Dim package As New Package With {.Name = "Ftp", .LocationType = "web", .DownloadLink = server.BaseUri & link}
+                Assert.True(New UriUpdateManager(manager, package).UploadUpdates(False))
+                Assert.Equal(expected, New UriUpdateManager(Nothing, package).DownloadUpdates().GetXml())
+            Next
+        End Using
+    End Sub
+
     <Theory>
     <InlineData("gone.xml", "The package ""Remote"" is unavailable.")>
     <InlineData("junk.xml", "Unable to load configuration")>
+    <InlineData("junk.zip", "EOF in header")>
     <InlineData("", "You must configure a valid web address")>
     Public Sub FailedFetchKeepsTheCurrentManagerAndLogsWhy(name As String, message As String)
         m_Server.Files("junk.xml") = "<Catalogue/>"
-        Dim package As New Package With {.Name = "Remote", .LocationType = "web", .DownloadLink = If(name = "", " ", m_Server.BaseUri & name)}
+        m_Server.Files("junk.zip") = "no zip archive"
+        Dim package As New Package With {.Name = "Remote", .LocationType = "web", .DownloadLink = If(name = "", " ", m_Server.BaseUri & name), .Compressed = name.EndsWith(".zip")}
         Dim current As New UpdateManager(True)
         Dim fetcher As New UriUpdateManager(current, package)
         Assert.Null(fetcher.DownloadUpdates())

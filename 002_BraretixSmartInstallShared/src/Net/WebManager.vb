@@ -158,7 +158,7 @@ Namespace Net
       Next
       ReadTotalBytesToTransfer()
       SignalEvent(TransferEventType.BatchOperationStarted, New FileTransferInfoEventArgs(Nothing, m_TotalBytesToTransfer, 0, 0))
-      m_SpeedTimer.Enabled = True
+      EnableSpeedUpdate()
       If m_IsAsynchronous Then
         m_WaitHandle = New System.Threading.AutoResetEvent(False)
       End If
@@ -369,6 +369,8 @@ Namespace Net
           'Do not catch previous errors for synchronous downloads
           Throw
         End If
+        If m_ContinueTranferOnError = False Then CancelTransfer()
+        SignalEvent(TransferEventType.TransferError, New TransferErrorEventArgs(ex, info))
         m_WaitHandle.Set()
       Catch ex As Exception
         ' When errors are not tolerated, the queue is cleared and a synchronous run rethrows.
@@ -431,7 +433,7 @@ Namespace Net
     Private Sub CreateFtpFolder(ByVal fromUri As Uri)
       Dim folderPath As String = fromUri.AbsolutePath
       folderPath = folderPath.Trim("/"c)
-      folderPath = folderPath.Substring(0, folderPath.LastIndexOf("/"))
+      folderPath = folderPath.Substring(0, Math.Max(0, folderPath.LastIndexOf("/")))
       Dim folders() As String = folderPath.Split({"/"c}, StringSplitOptions.RemoveEmptyEntries)
       Dim previousPath As String = String.Empty
       Dim currentPath As String = String.Empty
@@ -463,6 +465,7 @@ Namespace Net
             request.Method = System.Net.WebRequestMethods.Ftp.MakeDirectory
             request.Credentials = m_Client.Credentials
             Dim response As System.Net.FtpWebResponse = CType(request.GetResponse, System.Net.FtpWebResponse)
+            response.Close()
           ElseIf i < folders.Length Then
             ' The parent listing is kept only while folders exist. Once a folder has been created,
             ' later passes compare against that older listing, never find their folder, and create
@@ -571,10 +574,12 @@ Namespace Net
         Else
           ' The two-digit year is first built as years 1 to 99 and then shifted. Below 90 it moves
           ' to the 2000s, otherwise to the 1900s. A year of 00 throws and yields Date.MinValue.
-          ' For example, 02:30PM becomes 14:30.
+          ' For example, 02:30PM becomes 14:30, 12:30PM stays 12:30 and 12:30AM becomes 00:30.
           Dim returnDate As New Date(Integer.Parse(match.Groups("Year").Value), Integer.Parse(match.Groups("Month").Value), Integer.Parse(match.Groups("Day").Value), Integer.Parse(match.Groups("Hour").Value), Integer.Parse(match.Groups("Minute").Value), 0)
-          If match.Groups("AMPM").Value.ToLower = "pm" Then
+          If match.Groups("AMPM").Value.ToLower = "pm" AndAlso returnDate.Hour < 12 Then
             returnDate = returnDate.AddHours(12)
+          ElseIf match.Groups("AMPM").Value.ToLower = "am" AndAlso returnDate.Hour = 12 Then
+            returnDate = returnDate.AddHours(-12)
           End If
           If returnDate.Year < 90 Then
             returnDate = returnDate.AddYears(2000)

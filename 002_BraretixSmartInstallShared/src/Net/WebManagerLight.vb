@@ -43,8 +43,8 @@ Namespace Net
             Try
 
 
-                ' All downloads start before any is awaited. SaveFile handles its own errors, so
-                ' one failure neither stops the others nor suppresses the completion event.
+                ' All downloads start before any is awaited, so one failure does not stop the
+                ' others; it is rethrown once all have ended, without the completion event.
                 Dim list As New List(Of Task)
 
                 For Each info In Files
@@ -57,22 +57,26 @@ Namespace Net
                 RaiseEvent BatchOperationCompleted(Me, New EventArgs)
             Catch ex As Exception
                 ErrorManager.LogErrorBackgroundOnly(ex)
+                Throw
             End Try
         End Function
 
 
         Private Async Function SaveFile(info As TransferFileInfo) As Task
             Try
-                Dim r As HttpResponseMessage = Await m_Client.GetAsync(info.RemoteFileUri)
+                Using r As HttpResponseMessage = Await m_Client.GetAsync(info.RemoteFileUri)
+                    ' An error status throws here, so no error page is written as the file.
+                    r.EnsureSuccessStatusCode()
 
-
-                ' FileMode.Create replaces any existing file with the response body.
-                Using filestream As New IO.FileStream(info.LocalFileName, IO.FileMode.Create)
-                    Await r.Content.CopyToAsync(filestream)
+                    ' FileMode.Create replaces any existing file with the response body.
+                    Using filestream As New IO.FileStream(info.LocalFileName, IO.FileMode.Create)
+                        Await r.Content.CopyToAsync(filestream)
+                    End Using
                 End Using
 
             Catch ex As Exception
                 ErrorManager.LogErrorBackgroundOnly(ex)
+                Throw
             End Try
 
         End Function

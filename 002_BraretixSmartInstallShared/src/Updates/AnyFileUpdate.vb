@@ -65,7 +65,7 @@ Namespace Updates
             sb.AppendLine("...")
 
             sb.AppendLine("md """ & Braretix.Shared.Tools.FileSystem.GetRelativePath(targetDir, fileDirectory) & """")
-            sb.AppendLine("copy /A /Y """ & Braretix.Shared.Tools.FileSystem.GetRelativePath(LocalFilePath, fileDirectory) & """  """ & Braretix.Shared.Tools.FileSystem.GetRelativePath(targetDir, fileDirectory) & """")
+            sb.AppendLine("copy /B /Y """ & Braretix.Shared.Tools.FileSystem.GetRelativePath(LocalFilePath, fileDirectory) & """  """ & Braretix.Shared.Tools.FileSystem.GetRelativePath(targetDir, fileDirectory) & """")
             sb.AppendLine("echo COMPLETED")
             sb.AppendLine("echo.")
             sb.AppendLine("echo.")

@@ -223,9 +223,9 @@ Namespace Updates
             End If
 
             Dim fileInfo As DownloadFileInfo
-            ' A well-formed URI is used as is. Anything else is resolved as a path relative to
+            ' A well-formed absolute URI is used as is. Anything else is resolved as a path relative to
             ' projectDirectory.
-            If Uri.IsWellFormedUriString(DownloadLocation, UriKind.RelativeOrAbsolute) Then
+            If Uri.IsWellFormedUriString(DownloadLocation, UriKind.Absolute) Then
                 fileInfo = New DownloadFileInfo(LocalFilePath, New Uri(DownloadLocation), DownloadCredentials, True)
             Else
                 fileInfo = New DownloadFileInfo(LocalFilePath, New Uri(FileSystem.GetFullPath(DownloadLocation, projectDirectory)), DownloadCredentials, True)
@@ -254,7 +254,7 @@ Namespace Updates
                 success = False
             End If
 
-            If Uri.IsWellFormedUriString(m_NxeDownloadLocation, UriKind.RelativeOrAbsolute) Then
+            If Uri.IsWellFormedUriString(m_NxeDownloadLocation, UriKind.Absolute) Then
                 fileInfo = New DownloadFileInfo(m_NxeLocalFilePath, New Uri(m_NxeDownloadLocation), DownloadCredentials, True)
             Else
                 fileInfo = New DownloadFileInfo(m_NxeLocalFilePath, New Uri(FileSystem.GetFullPath(m_NxeDownloadLocation, projectDirectory)), DownloadCredentials, True)
@@ -280,7 +280,7 @@ Namespace Updates
                     success = False
                 End If
 
-                If Uri.IsWellFormedUriString(ReadMeFileLocation, UriKind.RelativeOrAbsolute) Then
+                If Uri.IsWellFormedUriString(ReadMeFileLocation, UriKind.Absolute) Then
                     fileInfo = New DownloadFileInfo(LocalReadmePath, New Uri(ReadMeFileLocation), DownloadCredentials)
                 Else
                     fileInfo = New DownloadFileInfo(LocalReadmePath, New Uri(FileSystem.GetFullPath(ReadMeFileLocation, projectDirectory)), DownloadCredentials)
@@ -293,7 +293,7 @@ Namespace Updates
                 fileInfo.SetFileSize(fdi.FileSize)
                 ' always download a local readme file.
 
-                If (New Uri(ReadMeFileLocation).IsFile OrElse IsFileAlreadyDownloaded(LocalReadmePath, ReadMeFileSize, ReadMeModificationDate)) Then
+                If (fileInfo.RemoteFileUri.IsFile OrElse IsFileAlreadyDownloaded(LocalReadmePath, ReadMeFileSize, ReadMeModificationDate)) Then
 
 
                     fileInfo.OverwriteExistingFile = False

@@ -78,11 +78,11 @@ Namespace Updates
             writer.Close()
 
             Try
-                ' A failed write is only logged, so callers cannot tell that the file was not
-                ' saved.
+                ' A failed write is logged and rethrown, so callers know the file was not saved.
                 My.Computer.FileSystem.WriteAllText(fileName, strBuilder.ToString(), False) 'writes to the updates file
             Catch ex As Exception
                 Braretix.Shared.Runtime.ErrorManager.LogError(ex)
+                Throw
             End Try
 
         End Sub

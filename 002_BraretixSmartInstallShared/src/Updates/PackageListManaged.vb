@@ -95,11 +95,12 @@ Namespace Updates
             Next
 
             Try
-                ' Download errors are only logged. The returned task completes normally, so
-                ' callers cannot tell from it whether the files arrived.
+                ' A download error is logged and fails the returned task, so callers never go on
+                ' with a package file that did not arrive.
                 Await transferManager.DownloadAllFileAsync()
             Catch ex As Exception
                 ErrorManager.LogError(ex, "An error occurred while downloading the package list.")
+                Throw
             End Try
         End Function
 

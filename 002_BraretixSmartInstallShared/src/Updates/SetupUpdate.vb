@@ -52,13 +52,13 @@ Namespace Updates
         Private Const m_DCUpdateCenterApplicationGUID As String = "35113B8B-EF05-4C70-B968-B6CD95CC7F66"
 
         ''' <summary>
-        ''' The getter calls ToUpper on RegistryKeyName, so that key must be set before this is
-        ''' read.
+        ''' Also True when RegistryKeyName holds the update center's application GUID; an unset key
+        ''' doesn't.
         ''' </summary>
         Public Property IsSmartInstaller() As Boolean
             Get
                 'Temporary - as Update Center Auto Update cannot be installed via DCAI, this workaround is used to identify the Auto Update Setup. SI will launch the full installer in normal mode instead of /CM cmd.
-                Return m_IsSmartInstaller OrElse Me.RegistryKeyName.ToUpper().Contains(m_DCUpdateCenterApplicationGUID)
+                Return m_IsSmartInstaller OrElse If(Me.RegistryKeyName, String.Empty).ToUpper().Contains(m_DCUpdateCenterApplicationGUID)
             End Get
             Set(ByVal value As Boolean)
                 Me.m_IsSmartInstaller = value
@@ -121,7 +121,7 @@ Namespace Updates
             ' and is not reported to the caller.
             Dim starter As New System.Threading.Thread(Sub()
                                                            System.Threading.Thread.Sleep(3000)
-                                                           System.Diagnostics.Process.Start(Me.LocalFilePath, m_CallArguments)
+                                                           System.Diagnostics.Process.Start(Me.LocalFilePath, m_CallArguments)?.Dispose()
                                                        End Sub)
             starter.Start()
             Return True
@@ -184,7 +184,7 @@ Namespace Updates
             ' form RegistryKeyName is read as one path, with no ";" list and no 64-bit retry.
             Dim m As Match = Regex.Match(Me.m_RegistryValueName, "/regex=(?<ValueName>(""[^""]*"")|([^:]*)):(?<Regex>.*)", RegexOptions.IgnoreCase)
             If m.Success Then 'we have a regex
-                Dim matches As Match = Regex.Match(My.Computer.Registry.GetValue(Me.m_RegistryKeyName, m.Groups("ValueName").Value.Trim(New Char() {""""c}), String.Empty), m.Groups("Regex").Value, RegexOptions.IgnoreCase)
+                Dim matches As Match = Regex.Match(If(My.Computer.Registry.GetValue(Me.m_RegistryKeyName, m.Groups("ValueName").Value.Trim(New Char() {""""c}), String.Empty), String.Empty), m.Groups("Regex").Value, RegexOptions.IgnoreCase)
                 ' The version comes from a "Version" group, or else from Major and Minor plus
                 ' optional Build and Revision. For example, Major 5, Minor 2 and Build 10 give
                 ' "5.2.10". Revision is used only when Build matched.
@@ -209,9 +209,10 @@ Namespace Updates
                         ' Retries in the 64-bit registry view, which a 32-bit process does not see
                         ' by default. The prefix is stripped so the path is relative to HKLM,
                         ' which assumes it starts with "HKEY_LOCAL_MACHINE\".
-                        Dim hklmKey = Microsoft.Win32.RegistryKey.OpenBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, Microsoft.Win32.RegistryView.Registry64)
-                        Dim subKey = hklmKey?.OpenSubKey(keyName.Replace("HKEY_LOCAL_MACHINE\", ""))
-                        strVersion = CStr(subKey?.GetValue(Me.m_RegistryValueName, String.Empty))
+                        Using hklmKey = Microsoft.Win32.RegistryKey.OpenBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, Microsoft.Win32.RegistryView.Registry64),
+                              subKey = hklmKey?.OpenSubKey(keyName.Replace("HKEY_LOCAL_MACHINE\", ""))
+                            strVersion = CStr(subKey?.GetValue(Me.m_RegistryValueName, String.Empty))
+                        End Using
                     End If
 
                     If Not String.IsNullOrEmpty(strVersion) Then Exit For
@@ -300,6 +301,7 @@ Namespace Updates
                 u.RegistryValueName = Me.RegistryValueName
                 u.LocalISMPath = Me.LocalISMPath
                 u.CallArguments = Me.CallArguments
+                u.IsSmartInstaller = Me.m_IsSmartInstaller
                 u.Is64Bit = Me.Is64Bit
             End If
         End Sub

@@ -131,6 +131,8 @@ Namespace Updates
 
     Protected Sub New()
       MyBase.New()
+      ' No credentials yet, as for an update read from a catalogue that names none.
+      Me.m_DownloadCredentials = New System.Net.NetworkCredential
     End Sub 'New
 
     Protected Sub New(ByVal node As XmlNode)
@@ -165,7 +167,7 @@ Namespace Updates
         success = False
       End If
 
-      If Uri.IsWellFormedUriString(DownloadLocation, UriKind.RelativeOrAbsolute) Then
+      If Uri.IsWellFormedUriString(DownloadLocation, UriKind.Absolute) Then
         fi = New DownloadFileInfo(LocalFilePath, New Uri(Me.DownloadLocation), Me.DownloadCredentials, True)
       Else
         fi = New DownloadFileInfo(LocalFilePath, New Uri(FileSystem.GetFullPath(DownloadLocation, projectDirectory)), DownloadCredentials, True)
@@ -188,7 +190,7 @@ Namespace Updates
           success = False
         End If
 
-        If Uri.IsWellFormedUriString(ReadMeFileLocation, UriKind.RelativeOrAbsolute) Then
+        If Uri.IsWellFormedUriString(ReadMeFileLocation, UriKind.Absolute) Then
           fi = New DownloadFileInfo(LocalReadmePath, New Uri(ReadMeFileLocation), DownloadCredentials)
         Else
           fi = New DownloadFileInfo(LocalReadmePath, New Uri(FileSystem.GetFullPath(ReadMeFileLocation, projectDirectory)), DownloadCredentials)
@@ -198,7 +200,7 @@ Namespace Updates
         tag.IsReadmeFile = True
         fi.Tag = tag
         fi.SetFileSize(ReadMeFileSize)
-        readmeUri = New Uri(ReadMeFileLocation)
+        readmeUri = fi.RemoteFileUri
 
         If readmeUri.IsFile OrElse IsFileAlreadyDownloaded(LocalReadmePath, ReadMeFileSize, ReadMeModificationDate) Then
           fi.OverwriteExistingFile = False
@@ -366,7 +368,7 @@ Namespace Updates
       Dim localPath As String
       Dim remoteUri As Uri
 
-      If Uri.IsWellFormedUriString(DownloadLocation, UriKind.RelativeOrAbsolute) Then
+      If Uri.IsWellFormedUriString(remotePath, UriKind.Absolute) Then
         remoteUri = New Uri(remotePath)
       Else
         remoteUri = New Uri("file:///" & remotePath)

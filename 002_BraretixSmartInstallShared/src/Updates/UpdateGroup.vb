@@ -66,8 +66,8 @@ Namespace Updates
         ''' <summary>
         ''' Without a filter every update is kept. ShowInstalledFiles keeps only updates whose
         ''' IsInstalled returns True. A filter with numeric value zero keeps installed updates that
-        ''' are not up to date. Any other filter skips every update. Under a filter, an unrecognised
-        ''' Type is always skipped.
+        ''' are not up to date. Any other filter skips every update. An unrecognised Type is always
+        ''' skipped.
         ''' </summary>
         Public Shared Function FromXml(ByVal node As XmlNode, Optional ByVal filesToProcess As DisplayType = DisplayType.ShowAllFiles) As UpdateGroup
             Dim group As UpdateGroup = New UpdateGroup()
@@ -107,6 +107,7 @@ Namespace Updates
                     End If
                 End If
 
+                If update Is Nothing Then Continue For
                 ' Updates go straight into the list, so no UpdateAdded event is raised. They get a
                 ' Manager only once the group's Manager is set.
                 group.m_Updates.Add(update)
@@ -142,7 +143,8 @@ Namespace Updates
 
         Public Sub MoveUpdateDown(ByVal update As UpdateBase)
             Dim index As Integer = Me.m_Updates.IndexOf(update)
-            If index < Me.m_Updates.Count - 1 Then
+            ' An update that is last or not found stays where it is.
+            If index >= 0 AndAlso index < Me.m_Updates.Count - 1 Then
                 Me.m_Updates.Remove(update)
                 Me.m_Updates.Insert(index + 1, update)
             End If

@@ -280,7 +280,7 @@ Namespace Updates
         ''' </summary>
         Public Shared Function GenerateInstallBatchFile(ByVal updates As List(Of UpdateBase), ByVal fileName As String) As Boolean
             Dim s As New StringBuilder
-            Dim directoryPath As String = Path.GetDirectoryName(fileName)
+            Dim directoryPath As String = Path.GetDirectoryName(Path.GetFullPath(fileName))
             If Not Directory.Exists(directoryPath) Then
                 Try
                     Directory.CreateDirectory(directoryPath)

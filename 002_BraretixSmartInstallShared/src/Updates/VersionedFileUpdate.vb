@@ -162,8 +162,8 @@ Namespace Updates
         End Function
         ''' <summary>
         ''' Tokens are expanded now, so the script carries paths resolved on the generating machine.
-        ''' "md" on an existing folder only prints an error and the script carries on; "copy /Y"
-        ''' overwrites without prompting.
+        ''' "md" on an existing folder only prints an error and the script carries on; "copy /B /Y"
+        ''' copies the file byte for byte and overwrites without prompting.
         ''' </summary>
         Public Overridable Overloads Function GenerateInstallScript(ByVal fileDirectory As String, ByVal destinationFolder As String) As String
             Dim script As New StringBuilder()
@@ -173,7 +173,7 @@ Namespace Updates
             script.Append(UpdateName.ToUpper())
             script.AppendLine("...")
             script.AppendLine("md """ & Braretix.Shared.Tools.FileSystem.GetRelativePath(destinationFolder, fileDirectory) & """")
-            script.AppendLine("copy /A /Y """ & Braretix.Shared.Tools.FileSystem.GetRelativePath(LocalFilePath, fileDirectory) & """  """ & _
+            script.AppendLine("copy /B /Y """ & Braretix.Shared.Tools.FileSystem.GetRelativePath(LocalFilePath, fileDirectory) & """  """ & _
                               Braretix.Shared.Tools.FileSystem.GetRelativePath(destinationFolder, fileDirectory) & """")
             script.AppendLine("echo COMPLETED")
             script.AppendLine("echo.")
@@ -184,8 +184,8 @@ Namespace Updates
         End Function
 
         ''' <summary>
-        ''' Lists every file under the lookup folder recursively, as full paths. On any failure the
-        ''' previous list is kept; it is Nothing if no scan has succeeded yet.
+        ''' Lists every file under the lookup folder recursively, as full paths; Nothing when the scan
+        ''' fails, as when the folder is gone.
         ''' </summary>
         Protected Overridable Function GetLookupFolderFiles() As Collections.ObjectModel.ReadOnlyCollection(Of String)
             Dim searchFolder As String
@@ -194,6 +194,7 @@ Namespace Updates
                 searchFolder = ExpandVariables(m_LookupFolder)
                 m_LookupFolderFiles = My.Computer.FileSystem.GetFiles(searchFolder, FileIO.SearchOption.SearchAllSubDirectories, "*.*")
             Catch ex As Exception
+                m_LookupFolderFiles = Nothing
             End Try
 
             Return m_LookupFolderFiles
