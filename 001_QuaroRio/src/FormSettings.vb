@@ -41,6 +41,7 @@ Public Class FormSettings
         ' If the form would be off every screen, it falls back to centering.
         If Not ApplicationHelper.IsOnScreen(Me) Then
             Me.StartPosition = FormStartPosition.CenterScreen
+            Me.CenterToScreen()
         End If
     End Sub
 
@@ -88,7 +89,7 @@ Public Class FormSettings
         Await LoadSettings()
 
         ' load form location
-        If My.Settings.FormLocationSettings <> Nothing AndAlso ApplicationHelper.IsOnScreen(Me) Then
+        If My.Settings.FormLocationSettings <> Nothing AndAlso ApplicationHelper.IsOnScreen(My.Settings.FormLocationSettings) Then
             Me.Location = My.Settings.FormLocationSettings
         End If
     End Sub
@@ -123,21 +124,30 @@ Public Class FormSettings
         ' The task is created only when the scheduler lookup returned no value. This starts an
         ' elevated schtasks and blocks until it exits.
         If chkAutoStartup.Checked AndAlso Not m_isAtostartEnabled.HasValue Then
-            Dim schTaskProcess As Process = Process.Start(New ProcessStartInfo() With {.Verb = "runas",
-                                                                                .UseShellExecute = True,
-                                                                                .FileName = "schtasks.exe",
-                                                                                .Arguments = "/Create /F /TN ""Braretix Controls Software Center"" /xml ""ScheduledTaskTemplate.xml"""})
-            schTaskProcess.WaitForExit()
+            Try
+                Using schTaskProcess As Process = Process.Start(New ProcessStartInfo() With {.Verb = "runas",
+                                                                                    .UseShellExecute = True,
+                                                                                    .FileName = "schtasks.exe",
+                                                                                    .Arguments = "/Create /F /TN ""Braretix Controls Software Center"" /xml ""ScheduledTaskTemplate.xml"""})
+                    schTaskProcess.WaitForExit()
 
-            ' Only exit code 1 counts as failure. Any other code marks autostart as enabled.
-            If schTaskProcess.ExitCode = 1 Then
-                MessageBox.Show($"Unable create a scheduled task for automated start.{Environment.NewLine}" &
-                                $"Please try to re-install the application.",
-                                My.ApplicationName, MessageBoxButtons.OK, MessageBoxIcon.Error)
-            Else
-                m_isAtostartEnabled = True
-            End If
+                    ' Only exit code 1 counts as failure. Any other code marks autostart as enabled.
+                    If schTaskProcess.ExitCode = 1 Then
+                        MessageBox.Show($"Unable create a scheduled task for automated start.{Environment.NewLine}" &
+                                        $"Please try to re-install the application.",
+                                        My.ApplicationName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                    Else
+                        m_isAtostartEnabled = True
+                    End If
+                End Using
+            Catch ex As System.ComponentModel.Win32Exception
+                ' The elevation was declined, or schtasks could not be started: no task is made.
+                Braretix.Shared.Runtime.ErrorManager.LogError(ex, "Unable create a scheduled task for automated start.")
+            End Try
 
+        ElseIf m_isAtostartEnabled.HasValue Then
+            ' The existing task was enabled or disabled with the box (btnOK_Click).
+            m_isAtostartEnabled = chkAutoStartup.Checked
         End If
 
         If isCheckRequired Then

@@ -19,8 +19,8 @@ Partial Public Class FormUpdater
         If e.Item IsNot Nothing Then
             Dim update = CType(e.Item.Tag, UpdateBase)
             If update IsNot Nothing AndAlso Not m_ManualChange Then
-                ' The key is the group name followed by the update name. It is used both to find
-                ' duplicates in SelectedUpdates and as the key in m_UserSelections.
+                ' The key is the group name followed by the update name. It finds the update in
+                ' SelectedUpdates, whichever instance was added, and is the key in m_UserSelections.
                 Dim updateKey = update.Group.Name + update.UpdateName
                 If e.Item.Checked Then
                     'Update is added to the list
@@ -29,9 +29,7 @@ Partial Public Class FormUpdater
                     End If
                 Else
                     'Update is removed from the list
-                    If My.ProcessManager.SelectedUpdates.Contains(update) Then
-                        My.ProcessManager.SelectedUpdates.Remove(update)
-                    End If
+                    My.ProcessManager.SelectedUpdates.RemoveAll(Function(u) u.Group.Name + u.UpdateName = updateKey)
                 End If
                 ' Choices are recorded only when the user changes them. Checks set while the list
                 ' is loading must not overwrite the remembered selection.

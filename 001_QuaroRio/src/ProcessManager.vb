@@ -388,6 +388,12 @@ Partial Public Class ProcessManager
         Dim dwFileInfo = New DownloadFileInfo(filePath, uri, True)
         Dim result = Await clt.DownloadSmallFileAsync(dwFileInfo)
 
+        Try
+            IO.File.Delete(dwFileInfo.LocalFileName)
+        Catch
+
+        End Try
+
         Packages = PackageListManaged.FromXml(result)
 
         ' Links are rewritten after parsing the list and before DownloadCompressedPackages, so
@@ -405,12 +411,6 @@ Partial Public Class ProcessManager
         End If
 
         Packages.SortPackages()
-
-        Try
-            IO.File.Delete(dwFileInfo.LocalFileName)
-        Catch
-
-        End Try
 
         Await FilterPackagesToDownload(ScheduledCheck, filesToDisplay)
 

@@ -385,6 +385,31 @@ Public Class TrayTests
     End Sub
 
     ''' <summary>
+    ''' The dialog opens where it was last closed, unless that place is off every screen.
+    ''' </summary>
+    <Fact>
+    Public Sub SettingsDialog_OpensAtItsSavedPlaceOnlyOnAScreen()
+        Dim before = SaveSettings()
+        Try
+            Ui.Run(Async Function()
+                       For Each saved In {New Drawing.Point(40, 50), New Drawing.Point(5000, 5000)}
+                           Settings.FormLocationSettings = saved
+                           Using form As New QuaroRio.FormSettings()
+                               form.Show()
+                               Await Ui.WaitUntil(Function() form.chklstPackages.Items.Count > 0)
+                               Assert.Equal(QuaroRio.ApplicationHelper.IsOnScreen(saved), form.Location = saved)
+                               Assert.True(QuaroRio.ApplicationHelper.IsOnScreen(form))
+                           End Using
+                       Next
+                   End Function)
+        Finally
+            Ui.Run(Async Function()
+                       RestoreSettings(before)
+                   End Function)
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' An application group unchecked on its tab is stored, stays unchecked on the next opening,
     ''' and is left out of "Show all files" only.
     ''' </summary>
@@ -425,20 +450,31 @@ Public Class TrayTests
 
     ''' <summary>
     ''' Autostart through the Task Scheduler: no task reads as Nothing; OK with the box checked and no
-    ''' task creates it from the template shipped with the program; it is then disabled and enabled.
+    ''' task creates it from the template shipped with the program, and a scheduler that can't be
+    ''' started (as when the elevation is declined) is logged instead; it is then disabled and enabled.
     ''' </summary>
     <Fact>
     Public Sub Autostart_CreatedDisabledAndEnabledThroughTheScheduler()
         Dim before = SaveSettings()
         Dim folder = Environment.CurrentDirectory
+        Dim searchPath = Environment.GetEnvironmentVariable("PATH")
         Try
             Ui.Run(Async Function()
                        RunSchtasks($"/Delete /TN ""{TaskName}"" /F")
                        Assert.Null(Await QuaroRio.WinApiGateway.IsAutostartTaskEnabledInTheScheduler())
 
                        Environment.CurrentDirectory = Path.GetDirectoryName(GetType(QuaroRio.FormLauncher).Assembly.Location)
-                       Await OpenSettings()
                        Dim form = SettingsForm
+                       Environment.SetEnvironmentVariable("PATH", "/usr/bin:/bin")
+                       Await OpenSettings()
+                       Dim logged = Braretix.Win.Runtime.HistoryMessageLogger.Messages.Count
+                       form.chkAutoStartup.Checked = True
+                       form.btnOK.PerformClick()
+                       Await Ui.WaitUntil(Function() Not form.Visible)
+                       Assert.Contains(Braretix.Win.Runtime.HistoryMessageLogger.Messages.Skip(logged), Function(m) m.Contains("Unable create a scheduled task"))
+                       Environment.SetEnvironmentVariable("PATH", searchPath)
+
+                       Await OpenSettings()
                        Assert.False(form.chkAutoStartup.Checked)
                        form.chkAutoStartup.Checked = True
                        form.btnOK.PerformClick()
@@ -454,6 +490,7 @@ Public Class TrayTests
         Finally
             Ui.Run(Async Function()
                        Environment.CurrentDirectory = folder
+                       Environment.SetEnvironmentVariable("PATH", searchPath)
                        RunSchtasks($"/Delete /TN ""{TaskName}"" /F")
                        RestoreSettings(before)
                        Settings.Save()

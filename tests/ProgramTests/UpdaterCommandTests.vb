@@ -55,6 +55,41 @@ Public Class UpdaterCommandTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' An update listed twice (two packages of one catalogue) is one selection: unchecking either
+    ''' copy unselects it.
+    ''' </summary>
+    <Fact>
+    Public Sub UncheckingAnUpdateListedTwiceUnselectsIt()
+        Dim link = QuaroRio.My.Settings.PackageListDownloadLink
+        Dim served = Path.Combine(Path.GetTempPath(), "quarorio-www-" & New Uri(StandInServer.BaseUri).Port)
+        Dim list = XDocument.Load(Path.Combine(served, "PackageList.pkl"))
+        Dim setups = list.Root.Elements("Package").Single(Function(p) p.Element("Name").Value = "Setups")
+        Dim again As New XElement(setups)
+        again.Element("Name").Value = "Setups again"
+        setups.AddAfterSelf(again)
+        list.Save(Path.Combine(served, "twice.pkl"))
+        Try
+            QuaroRio.My.Settings.PackageListDownloadLink = StandInServer.BaseUri & "/twice.pkl"
+            Ui.Run(Async Function()
+                       Await ShowDisplay(2)
+                       Await Updater.ShowPage()
+                       Dim tools = Updater.lvwUpdates.Items.Cast(Of ListViewItem).Where(Function(i) i.Text = "Demo Tool").ToList()
+                       Assert.Equal(2, tools.Count)
+                       For Each tool In tools
+                           SelectOnly(tool)
+                           Updater.SelectMenuItem.PerformClick()
+                       Next
+                       Assert.Single(QuaroRio.My.ProcessManager.SelectedUpdates, Function(u) u.UpdateName = "Demo Tool")
+                       Updater.UnselectMenuItem.PerformClick()
+                       Assert.DoesNotContain(QuaroRio.My.ProcessManager.SelectedUpdates, Function(u) u.UpdateName = "Demo Tool")
+                   End Function)
+        Finally
+            QuaroRio.My.Settings.PackageListDownloadLink = link
+            Ui.Run(AddressOf Restore)
+        End Try
+    End Sub
+
     <Fact>
     Public Sub DownloadPutsTheSelectedFilesInTheirFolderWithProgress()
         Try
