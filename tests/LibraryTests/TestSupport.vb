@@ -37,10 +37,7 @@ Public NotInheritable Class TestServer
     Private ReadOnly m_Listener As New HttpListener()
 
     Public Sub New()
-        Dim probe As New Sockets.TcpListener(IPAddress.Loopback, 0)
-        probe.Start()
-        Me.BaseUri = $"http://127.0.0.1:{DirectCast(probe.LocalEndpoint, IPEndPoint).Port}/"
-        probe.Stop()
+        Me.BaseUri = $"http://127.0.0.1:{FreePort()}/"
         m_Listener.Prefixes.Add(Me.BaseUri)
         m_Listener.Start()
         m_Listener.BeginGetContext(AddressOf Me.Answer, Nothing)
@@ -49,6 +46,17 @@ Public NotInheritable Class TestServer
     Public ReadOnly Property BaseUri As String
 
     Public ReadOnly Property Files As New Dictionary(Of String, String)
+
+    ''' <summary>
+    ''' A port of 127.0.0.1 that nothing listens on now.
+    ''' </summary>
+    Public Shared Function FreePort() As Integer
+        Dim probe As New Sockets.TcpListener(IPAddress.Loopback, 0)
+        probe.Start()
+        Dim port As Integer = DirectCast(probe.LocalEndpoint, IPEndPoint).Port
+        probe.Stop()
+        Return port
+    End Function
 
     Private Sub Answer(request As IAsyncResult)
         Try
@@ -84,10 +92,7 @@ Public NotInheritable Class FtpServer
     Private ReadOnly m_Process As Diagnostics.Process
 
     Public Sub New(folder As String)
-        Dim probe As New Sockets.TcpListener(IPAddress.Loopback, 0)
-        probe.Start()
-        Dim port As Integer = DirectCast(probe.LocalEndpoint, IPEndPoint).Port
-        probe.Stop()
+        Dim port As Integer = TestServer.FreePort()
         Me.BaseUri = $"ftp://127.0.0.1:{port}/"
         m_Process = Diagnostics.Process.Start(New Diagnostics.ProcessStartInfo("/usr/bin/python3", $"-m pyftpdlib -i 127.0.0.1 -p {port} -w -d ""{folder}""") With {
                                               .UseShellExecute = False, .RedirectStandardError = True})

@@ -58,6 +58,15 @@ Public NotInheritable Class StandInServer
         End SyncLock
     End Sub
 
+    ''' <summary>
+    ''' The server's copy of its files, where serve.sh filled in the catalogues.
+    ''' </summary>
+    Public Shared ReadOnly Property ServedFolder As String
+        Get
+            Return Path.Combine(Path.GetTempPath(), "quarorio-www-" & New Uri(BaseUri).Port)
+        End Get
+    End Property
+
     Public Shared ReadOnly Property Updater As QuaroRio.FormUpdater
         Get
             Return QuaroRio.My.MyExtension.FormUpdater

@@ -62,13 +62,12 @@ Public Class UpdaterCommandTests
     <Fact>
     Public Sub UncheckingAnUpdateListedTwiceUnselectsIt()
         Dim link = QuaroRio.My.Settings.PackageListDownloadLink
-        Dim served = Path.Combine(Path.GetTempPath(), "quarorio-www-" & New Uri(StandInServer.BaseUri).Port)
-        Dim list = XDocument.Load(Path.Combine(served, "PackageList.pkl"))
+        Dim list = XDocument.Load(Path.Combine(StandInServer.ServedFolder, "PackageList.pkl"))
         Dim setups = list.Root.Elements("Package").Single(Function(p) p.Element("Name").Value = "Setups")
         Dim again As New XElement(setups)
         again.Element("Name").Value = "Setups again"
         setups.AddAfterSelf(again)
-        list.Save(Path.Combine(served, "twice.pkl"))
+        list.Save(Path.Combine(StandInServer.ServedFolder, "twice.pkl"))
         Try
             QuaroRio.My.Settings.PackageListDownloadLink = StandInServer.BaseUri & "/twice.pkl"
             Ui.Run(Async Function()

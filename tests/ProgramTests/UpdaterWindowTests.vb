@@ -12,15 +12,6 @@ Public Class UpdaterWindowTests
     End Property
 
     ''' <summary>
-    ''' The server's copy of its files, where serve.sh filled in the catalogues.
-    ''' </summary>
-    Private Shared ReadOnly Property ServedFolder As String
-        Get
-            Return Path.Combine(Path.GetTempPath(), "quarorio-www-" & New Uri(StandInServer.BaseUri).Port)
-        End Get
-    End Property
-
-    ''' <summary>
     ''' Each listed item as "name|status|local|latest|size|readme|colour|checked".
     ''' </summary>
     Private Shared Function Rows() As String()
@@ -51,7 +42,7 @@ Public Class UpdaterWindowTests
     End Function
 
     Private Shared Function Length(file As String) As Long
-        Return New FileInfo(Path.Combine(ServedFolder, file)).Length
+        Return New FileInfo(Path.Combine(StandInServer.ServedFolder, file)).Length
     End Function
 
     ''' <summary>
@@ -166,8 +157,8 @@ Public Class UpdaterWindowTests
     <Fact>
     Public Sub MaintenanceListListsNothingAndSaysWhy()
         Dim link = QuaroRio.My.Settings.PackageListDownloadLink
-        File.WriteAllText(Path.Combine(ServedFolder, "maintenance.pkl"),
-                          File.ReadAllText(Path.Combine(ServedFolder, "PackageList.pkl")).Replace("maintenance=""False""", "maintenance=""True"""))
+        File.WriteAllText(Path.Combine(StandInServer.ServedFolder, "maintenance.pkl"),
+                          File.ReadAllText(Path.Combine(StandInServer.ServedFolder, "PackageList.pkl")).Replace("maintenance=""False""", "maintenance=""True"""))
         Try
             QuaroRio.My.Settings.PackageListDownloadLink = StandInServer.BaseUri & "/maintenance.pkl"
             Ui.Run(Async Function()
