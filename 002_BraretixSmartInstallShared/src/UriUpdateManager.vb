@@ -169,14 +169,14 @@ Public Class UriUpdateManager
     ''' --------------------------------------------------------------------------
     Private Function DownloadFile(ByVal localFileName As String) As Boolean
 
-        Dim addressUri As String = GetUriAddressForUpdates()
+        Dim address As String = GetUriAddressForUpdates()
 
         ' A blank or whitespace-only link is rejected before Uri parsing.
-        If addressUri.Trim() = String.Empty Then
+        If address.Trim() = String.Empty Then
             Throw New InvalidOperationException("You must configure a valid web address before downloading updates.")
         End If
 
-        Dim uriAddress As Uri = New Uri(addressUri)
+        Dim uriAddress As Uri = New Uri(address)
 
         Dim client As DcWebClient = New DcWebClient
 

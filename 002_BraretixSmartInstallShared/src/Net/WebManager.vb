@@ -272,7 +272,7 @@ Namespace Net
         Else
           Dim info As TransferFileInfo = CType(e.UserState, TransferFileInfo)
           ' Bytes received are the last value reported by progress events, not FileSize.
-          Dim fi As New FileTransferInfoEventArgs(CType(e.UserState, TransferFileInfo), info.FileSize, m_LastBytesFileReceived, m_CurrentTransferSpeed)
+          Dim fi As New FileTransferInfoEventArgs(info, info.FileSize, m_LastBytesFileReceived, m_CurrentTransferSpeed)
           m_CompletedFiles.Add(info)
           SignalEvent(TransferEventType.FileDownloadCompleted, fi)
         End If
@@ -311,7 +311,7 @@ Namespace Net
           SignalEvent(TransferEventType.TransferError, ea)
         Else
           Dim info As TransferFileInfo = CType(e.UserState, TransferFileInfo)
-          Dim fi As New FileTransferInfoEventArgs(CType(e.UserState, TransferFileInfo), info.FileSize, m_LastBytesFileReceived, m_CurrentTransferSpeed)
+          Dim fi As New FileTransferInfoEventArgs(info, info.FileSize, m_LastBytesFileReceived, m_CurrentTransferSpeed)
           m_CompletedFiles.Add(info)
           SignalEvent(TransferEventType.FileUploadCompleted, fi)
         End If
@@ -484,36 +484,36 @@ Namespace Net
       request.Credentials = credentials
       Dim response As System.Net.FtpWebResponse = CType(request.GetResponse, System.Net.FtpWebResponse)
 
-      Dim elementsList As String = String.Empty
+      Dim listingText As String = String.Empty
       Using responseStream As IO.Stream = response.GetResponseStream
         Using sr As New IO.StreamReader(responseStream, System.Text.Encoding.UTF8)
-          elementsList = sr.ReadToEnd
+          listingText = sr.ReadToEnd
         End Using
       End Using
 
-      Dim fInfo As New List(Of WebElementInfo)
+      Dim elements As New List(Of WebElementInfo)
       ' Formats are tried in order, and the first one matching anything is used for the whole
       ' listing. When none match, an empty array is returned.
       For Each format As String In FtpListParseFormats
-        Dim matches As System.Text.RegularExpressions.MatchCollection = System.Text.RegularExpressions.Regex.Matches(elementsList, format)
+        Dim matches As System.Text.RegularExpressions.MatchCollection = System.Text.RegularExpressions.Regex.Matches(listingText, format)
         If matches.Count > 0 Then
           For Each item As System.Text.RegularExpressions.Match In matches
             If item.Groups("Dir").Success Then
               Dim d As DateTime = GetElementDateFromFtpDateMatch(item)
-              fInfo.Add(New WebDirectoryInfo(New Uri(folderUri.AbsoluteUri.TrimEnd("/"c) & "/" & item.Groups("Name").Value.Trim), d))
+              elements.Add(New WebDirectoryInfo(New Uri(folderUri.AbsoluteUri.TrimEnd("/"c) & "/" & item.Groups("Name").Value.Trim), d))
             Else
               Dim d As DateTime = GetElementDateFromFtpDateMatch(item)
               Dim size As Long
               ' A size that does not parse stays 0.
               Long.TryParse(item.Groups("Size").Value, size)
-              fInfo.Add(New WebFileInfo(New Uri(folderUri.AbsoluteUri.TrimEnd("/"c) & "/" & item.Groups("Name").Value.Trim), d, size))
+              elements.Add(New WebFileInfo(New Uri(folderUri.AbsoluteUri.TrimEnd("/"c) & "/" & item.Groups("Name").Value.Trim), d, size))
             End If
           Next
           Exit For
         End If
       Next
 
-      Return fInfo.ToArray
+      Return elements.ToArray
     End Function
 
     ''' <summary>
@@ -630,9 +630,8 @@ Namespace Net
       End Try
     End Sub
 
-    Private Sub RaiseEventByType(ByVal [event] As TransferEventType, ByVal e As EventArgs)
-      Dim evt As TransferEventType = [event]
-      Select Case evt
+    Private Sub RaiseEventByType(ByVal eventType As TransferEventType, ByVal e As EventArgs)
+      Select Case eventType
         Case TransferEventType.BatchOperationCompleted
           OnBatchOperationCompleted(CType(e, FileTransferInfoEventArgs))
         Case TransferEventType.BatchOperationProgress

@@ -28,9 +28,7 @@ Namespace Net
         Public Async Function DownloadSmallFileAsync(info As TransferFileInfo) As Task(Of String)
             Try
                 ' Errors are logged and then rethrown to the caller.
-                Dim ress As String = Await m_Client.GetStringAsync(info.RemoteFileUri)
-
-                Return ress
+                Return Await m_Client.GetStringAsync(info.RemoteFileUri)
             Catch ex As Exception
                 ErrorManager.LogErrorBackgroundOnly(ex)
                 Throw

@@ -122,18 +122,18 @@ Namespace Updates
 
                 'Gets both filename
                 Dim nxeFileName As String = CStr(IIf(String.IsNullOrEmpty(NxeLocalFilePath), Path.GetFileName(NxeDownloadLocation), Path.GetFileName(NxeLocalFilePath)))
-                Dim apbFileName As String = Path.Combine(destinationPath, Path.GetFileName(LocalFilePath))
+                Dim apbFilePath As String = Path.Combine(destinationPath, Path.GetFileName(LocalFilePath))
                 Dim nxeFilePath As String = Path.Combine(destinationPath, nxeFileName)
 
                 'Reset read only attributes to files before copying.
-                If File.Exists(apbFileName) Then
-                    File.SetAttributes(apbFileName, FileAttributes.Normal)
+                If File.Exists(apbFilePath) Then
+                    File.SetAttributes(apbFilePath, FileAttributes.Normal)
                 End If
                 If File.Exists(nxeFilePath) Then
                     File.SetAttributes(nxeFilePath, FileAttributes.Normal)
                 End If
 
-                My.Computer.FileSystem.CopyFile(LocalFilePath, apbFileName, True)
+                My.Computer.FileSystem.CopyFile(LocalFilePath, apbFilePath, True)
                 My.Computer.FileSystem.CopyFile(NxeLocalFilePath, nxeFilePath, True)
 
             Catch ex As Exception
@@ -187,10 +187,10 @@ Namespace Updates
             Dim sb As New Text.StringBuilder
             ' Paths in the script are relative to fileDirectory, so the script must run from that
             ' folder. An exception ends the script at whatever was appended so far.
-            Dim DestinationFolder As String = LonworksHelper.GetLonWorksPath()
+            Dim targetFolder As String = LonworksHelper.GetLonWorksPath()
 
             Try
-                DestinationFolder = getTargetDestinationFolder()
+                targetFolder = getTargetDestinationFolder()
 
                 sb.Append("echo INSTALLING ")
                 sb.Append(UpdateName.ToUpper)
@@ -198,9 +198,9 @@ Namespace Updates
 
                 ' md runs before the copies so the destination exists. The two copy lines match
                 ' the two files Install copies.
-                sb.AppendLine("md """ & FileSystem.GetRelativePath(DestinationFolder, fileDirectory) & """")
-                sb.AppendLine("copy /B /Y """ & FileSystem.GetRelativePath(LocalFilePath, fileDirectory) & """  """ & FileSystem.GetRelativePath(DestinationFolder, fileDirectory) & """")
-                sb.AppendLine("copy /B /Y """ & FileSystem.GetRelativePath(NxeLocalFilePath, fileDirectory) & """  """ & FileSystem.GetRelativePath(DestinationFolder, fileDirectory) & """")
+                sb.AppendLine("md """ & FileSystem.GetRelativePath(targetFolder, fileDirectory) & """")
+                sb.AppendLine("copy /B /Y """ & FileSystem.GetRelativePath(LocalFilePath, fileDirectory) & """  """ & FileSystem.GetRelativePath(targetFolder, fileDirectory) & """")
+                sb.AppendLine("copy /B /Y """ & FileSystem.GetRelativePath(NxeLocalFilePath, fileDirectory) & """  """ & FileSystem.GetRelativePath(targetFolder, fileDirectory) & """")
 
                 sb.AppendLine("echo COMPLETED")
                 sb.AppendLine("echo.")

@@ -92,8 +92,7 @@ Namespace Updates
             ' which is up to date only against a server version of 0.0. For example, "2.1.0"
             ' against 2.1 counts as up to date, because a missing build number (-1) sorts below 0.
             Try
-                Dim l_version = ExpandVariables(VersionParameters)
-                LocalVersion = New Version(l_version)
+                LocalVersion = New Version(ExpandVariables(VersionParameters))
             Catch ex As Exception
                 LocalVersion = New Version("0.0")
             End Try

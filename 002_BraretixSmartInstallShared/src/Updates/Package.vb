@@ -86,23 +86,21 @@ Namespace Updates
             Dim pkg As New Package With
             {
                 .Name = XmlTools.GetElementValue("Name", node),
-                .FileName = XmlTools.GetElementValue("FileName", node, CStr(String.Empty)),
-                .LocationType = XmlTools.GetElementValue("LocationType", node, CStr("web")),
+                .FileName = XmlTools.GetElementValue("FileName", node, String.Empty),
+                .LocationType = XmlTools.GetElementValue("LocationType", node, "web"),
                 .DownloadLink = XmlTools.GetElementValue("DownloadLink", node),
-                .AuthenticationRequired = CBool(XmlTools.GetElementValue("AuthenticationRequired", node, False)),
+                .AuthenticationRequired = XmlTools.GetElementValue("AuthenticationRequired", node, False),
                 .AuthenticationUsername = XmlTools.GetElementValue("AuthenticationUsername", node),
                 .AuthenticationPassword = XmlTools.GetElementValue("AuthenticationPassword", node),
-                .[Protected] = CBool(XmlTools.GetElementValue("Protected", node, False)),
-                .Order = CInt(XmlTools.GetElementValue("Order", node, CInt(0))),
-                .Compressed = CBool(XmlTools.GetElementValue("Compressed", node, CBool(False))),
-                .LocationDependencies = XmlTools.GetElementValue("LocationDependencies", node, CStr(String.Empty))
+                .[Protected] = XmlTools.GetElementValue("Protected", node, False),
+                .Order = XmlTools.GetElementValue("Order", node, 0),
+                .Compressed = XmlTools.GetElementValue("Compressed", node, False),
+                .LocationDependencies = XmlTools.GetElementValue("LocationDependencies", node, String.Empty)
             }
             Return pkg
         End Function
 
         Public Shared Function FromXml(xml As String) As Package
-            Dim pkg As New Package
-
             Dim doc As New Xml.XmlDocument
             doc.LoadXml(xml)
 

@@ -26,16 +26,16 @@ Namespace Updates
 
             ' The descendant axis finds the Packages element at any depth. Without one, the
             ' content is rejected.
-            Dim packageNode = doc.SelectSingleNode("descendant::Packages")
-            If packageNode Is Nothing Then Throw New Xml.XmlException("Invalid file format.")
+            Dim packagesNode = doc.SelectSingleNode("descendant::Packages")
+            If packagesNode Is Nothing Then Throw New Xml.XmlException("Invalid file format.")
 
-            Dim packageNodes = packageNode.SelectNodes("child::Package")
+            Dim packageNodes = packagesNode.SelectNodes("child::Package")
 
             Dim packageInfo As Package
             Dim packageList As New PackageListManaged
             ' The attribute defaults to "False". Boolean.Parse throws FormatException for anything
             ' other than true or false, in any case.
-            packageList.MaintenanceEnabled = Boolean.Parse(XmlTools.GetAttributeValue("maintenance", packageNode, "False"))
+            packageList.MaintenanceEnabled = Boolean.Parse(XmlTools.GetAttributeValue("maintenance", packagesNode, "False"))
 
             ' Packages are kept in document order. The Order values are not applied here.
             For Each node As Xml.XmlNode In packageNodes
@@ -81,7 +81,6 @@ Namespace Updates
         ''' </summary>
         Public Async Function DownloadCompressedPackages() As Threading.Tasks.Task
             Dim transferManager As New Net.WebManagerLight
-            Dim fileInfos As New Dictionary(Of String, String)
 
             For Each pkg In Packages
                 ' Every package gets a fresh random temporary name, replacing any FileName read
@@ -91,7 +90,6 @@ Namespace Updates
                 ' outside the Try below.
                 Dim fileInfo = New Braretix.Shared.Net.DownloadFileInfo(pkg.FileName, New Uri(pkg.DownloadLink), True)
                 transferManager.Files.Add(fileInfo)
-                fileInfos.Add(pkg.FileName, pkg.Name)
             Next
 
             Try

@@ -309,7 +309,6 @@ Namespace Updates
         Public Async Function InstallAsync(cancellationToken As System.Threading.CancellationToken) As Task(Of Boolean)
             Dim result = False
             Dim p As Process = Nothing
-            Dim tcs As TaskCompletionSource(Of Boolean) = New TaskCompletionSource(Of Boolean)
 
             Try
                 p = System.Diagnostics.Process.Start(Me.LocalFilePath, m_CallArguments)

@@ -349,7 +349,7 @@ Namespace Updates
     End Function 'SetupReadmeUpload
 #End Region
 
-#Region " XML methods "
+#Region " Path methods "
 
     Protected Function GetUriForFile(ByVal filePath As String, ByVal projectDirectory As String) As Uri
       Dim fileUri As Uri

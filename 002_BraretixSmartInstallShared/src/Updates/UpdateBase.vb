@@ -52,22 +52,22 @@ Namespace Updates
         ''' Dependency names read by the XML constructor. They stay here until RelinkInformation
         ''' resolves them against the manager's groups.
         ''' </summary>
-        Private m_TemporaryDependencies_ As List(Of String) = New List(Of String)()
-        Private m_LocationDependencies_ As String = String.Empty
+        Private m_TemporaryDependencies As List(Of String) = New List(Of String)()
+        Private m_LocationDependencies As String = String.Empty
         Private m_VersionedHash As String = String.Empty
 
         Public Property LocationDependencies As String
             Get
-                Return Me.m_LocationDependencies_
+                Return Me.m_LocationDependencies
             End Get
             Set(ByVal Value As String)
-                Me.m_LocationDependencies_ = Value
+                Me.m_LocationDependencies = Value
             End Set
         End Property
 
         Public ReadOnly Property TemporaryDependencies As List(Of String)
             Get
-                Return m_TemporaryDependencies_
+                Return m_TemporaryDependencies
             End Get
         End Property
 
@@ -261,12 +261,12 @@ Namespace Updates
             Me.m_UpdateName = XmlTools.GetElementValue("UpdateName", node)
             Me.m_LocalReadmePath = XmlTools.GetElementValue("LocalReadmePath", node)
             Me.m_ReadMeFileSize = CLng(XmlTools.GetElementValue("ReadMeFileSize", node, 0))
-            Me.m_ReadMeModificationDate = CDate(XmlTools.GetElementValue("ReadMeModificationDate", node, Date.MinValue))
+            Me.m_ReadMeModificationDate = XmlTools.GetElementValue("ReadMeModificationDate", node, Date.MinValue)
             Me.m_ReadMeFileLocation = XmlTools.GetElementValue("ReadMeFileLocation", node)
-            Me.m_Active = CBool(XmlTools.GetElementValue("IsActive", node, False))
-            Me.m_MustBeAlone = CBool(XmlTools.GetElementValue("MustBeAlone", node, False))
-            Me.m_AutoSelect = CBool(XmlTools.GetElementValue("AutoSelect", node, True))
-            Me.m_DownloadInSubFolder = CBool(XmlTools.GetElementValue("InstallInSubFolder", node, False))
+            Me.m_Active = XmlTools.GetElementValue("IsActive", node, False)
+            Me.m_MustBeAlone = XmlTools.GetElementValue("MustBeAlone", node, False)
+            Me.m_AutoSelect = XmlTools.GetElementValue("AutoSelect", node, True)
+            Me.m_DownloadInSubFolder = XmlTools.GetElementValue("InstallInSubFolder", node, False)
 
             Me.m_Description = XmlTools.GetElementValue("Description", node, String.Empty)
 
@@ -275,10 +275,10 @@ Namespace Updates
 
             For Each dependencyNode As XmlNode In dependenciesNodes
                 Dim dependencyName As String = XmlTools.GetNodeValue(dependencyNode)
-                Me.m_TemporaryDependencies_.Add(dependencyName)
+                Me.m_TemporaryDependencies.Add(dependencyName)
             Next
 
-            Me.m_LocationDependencies_ = XmlTools.GetElementValue("LocationDependencies", node, String.Empty)
+            Me.m_LocationDependencies = XmlTools.GetElementValue("LocationDependencies", node, String.Empty)
         End Sub
 
         ''' <summary>
@@ -288,13 +288,13 @@ Namespace Updates
         ''' </summary>
         Public Sub RelinkInformation(ByVal manager As UpdateManager)
             Me.Dependencies.Clear()
-            For Each temporaryDependency As String In Me.m_TemporaryDependencies_
-                Dim depedency As UpdateBase = Me.GetUpdateFromName(temporaryDependency, manager)
-                If depedency IsNot Nothing Then
-                    Me.Dependencies.Add(New Dependency(depedency))
+            For Each temporaryDependency As String In Me.m_TemporaryDependencies
+                Dim matchingUpdate As UpdateBase = Me.GetUpdateFromName(temporaryDependency, manager)
+                If matchingUpdate IsNot Nothing Then
+                    Me.Dependencies.Add(New Dependency(matchingUpdate))
                 End If
             Next
-            Me.m_TemporaryDependencies_.Clear()
+            Me.m_TemporaryDependencies.Clear()
         End Sub
 
         ''' <summary>
@@ -385,7 +385,7 @@ Namespace Updates
             XmlTools.WriteValueAsElement("LocationDependencies", writer, Me.LocationDependencies)
         End Sub
 
-        Public Overridable Function GenerateInstallScript(ByVal fileDIrectory As String) As String
+        Public Overridable Function GenerateInstallScript(ByVal fileDirectory As String) As String
             Return String.Empty
         End Function
 

@@ -65,7 +65,7 @@ Namespace Updates
 
         ''' <summary>
         ''' Without a filter every update is kept. ShowInstalledFiles keeps only updates whose
-        ''' IsInstalled returns True. A filter with numeric value zero keeps installed updates that
+        ''' IsInstalled returns True. ShowFilesNeedingUpdate keeps installed updates that
         ''' are not up to date. Any other filter skips every update. An unrecognised Type is always
         ''' skipped.
         ''' </summary>
@@ -97,7 +97,7 @@ Namespace Updates
 
                 If filesToProcess <> DisplayType.ShowAllFiles Then
                     If filesToProcess <> DisplayType.ShowInstalledFiles OrElse Not (update IsNot Nothing AndAlso update.IsInstalled()) Then
-                        Dim needsUpdate As Boolean? = If(filesToProcess <> 0, New Boolean?(False), Not update?.IsUpToDate())
+                        Dim needsUpdate As Boolean? = If(filesToProcess <> DisplayType.ShowFilesNeedingUpdate, New Boolean?(False), Not update?.IsUpToDate())
                         If needsUpdate.HasValue AndAlso Not needsUpdate.Value Then
                             Continue For
                         End If

@@ -175,13 +175,12 @@ Namespace Updates
                         u.ToFileSystemPath(currentPackage.DownloadLink)
                     End If
                     groupToAddTo.InsertUpdate(0, u)
-                    Dim u2 As UpdateBase = u
                     ' Tag collects every package an update was merged from, so an update merged
                     ' twice holds both packages.
-                    If u2.Tag Is Nothing Then
-                        u2.Tag = New List(Of Package)
+                    If u.Tag Is Nothing Then
+                        u.Tag = New List(Of Package)
                     End If
-                    DirectCast(u2.Tag, List(Of Package)).Add(currentPackage)
+                    DirectCast(u.Tag, List(Of Package)).Add(currentPackage)
                 Next
             Next
         End Sub
@@ -196,7 +195,7 @@ Namespace Updates
             m_Groups.Insert(index, group)
             ' The group is detached from its previous manager without the Default reassignment or
             ' the GroupRemoved event, so its updates move with it.
-            If Not group.Manager Is Nothing Then DirectCast(group.Manager, UpdateManager).FastRemoveGroup(group)
+            If Not group.Manager Is Nothing Then group.Manager.FastRemoveGroup(group)
             group.Manager = Me
             AddHandler group.UpdateAdded, AddressOf OnUpdateAdded
             AddHandler group.UpdateRemoved, AddressOf OnUpdateRemoved

@@ -303,12 +303,12 @@ Namespace Updates
         Private Shared Function ReplaceVariables(ByVal variablePath As String) As String
             Dim variableName As String
             Dim newValue As String
-            Dim resolvedFromRegistry As Boolean
+            Dim isPrefixedLookup As Boolean
 
             For Each variableMatch As Match In Regex.Matches(variablePath, "(?<FullName>{(?<VarName>.*?)}$)")
                 variableName = variableMatch.Groups("VarName").Value
                 newValue = String.Empty
-                resolvedFromRegistry = False
+                isPrefixedLookup = False
 
                 Select Case variableName.ToLower()
                     Case VersionedFileUpdate.SystemDriveVariable
@@ -346,25 +346,25 @@ Namespace Updates
                             variableName.StartsWith(Registry32UninstallPathVariable, StringComparison.InvariantCultureIgnoreCase) OrElse
                             variableName.StartsWith(Registry64UninstallPathVariable, StringComparison.InvariantCultureIgnoreCase) Then
                             newValue = GetRegistryValue(variableName)
-                            ' resolvedFromRegistry is set for every prefixed lookup, so an empty
+                            ' isPrefixedLookup is set for every prefixed lookup, so an empty
                             ' result removes the whole token, while an empty simple variable
                             ' leaves the token in place.
-                            resolvedFromRegistry = True
+                            isPrefixedLookup = True
                         ElseIf variableName.StartsWith(FileNamePathVariable, StringComparison.InvariantCultureIgnoreCase) Then
                             newValue = GetFileNameValue(variableName)
-                            resolvedFromRegistry = True
+                            isPrefixedLookup = True
                         ElseIf variableName.StartsWith(FileVersionPathVariable, StringComparison.InvariantCultureIgnoreCase) Then
                             newValue = GetFileVersionValue(variableName)
-                            resolvedFromRegistry = True
+                            isPrefixedLookup = True
                         ElseIf variableName.StartsWith(JarPathVariable, StringComparison.InvariantCultureIgnoreCase) Then
                             newValue = GetJarVersionValue(variableName)
-                            resolvedFromRegistry = True
+                            isPrefixedLookup = True
                         End If
                 End Select
 
                 If Not String.IsNullOrEmpty(newValue) Then
                     variablePath = variablePath.Replace(variableMatch.Groups("FullName").Value, newValue)
-                ElseIf resolvedFromRegistry Then
+                ElseIf isPrefixedLookup Then
                     variablePath = variablePath.Replace(variableMatch.Groups("FullName").Value, String.Empty)
                 End If
             Next
@@ -427,18 +427,18 @@ Namespace Updates
         ''' or Nothing.
         ''' </summary>
         Private Shared Function GetFileNameValue(ByVal aPath As String) As String
-            Dim fFileName As String = Nothing
+            Dim highestVersionText As String = Nothing
             Dim vData As String()
             Dim fFilesCol As ObjectModel.ReadOnlyCollection(Of String)
-            Dim fVersion As Version
-            Dim fVersion2 As Version
+            Dim highestVersion As Version
+            Dim foundVersion As Version
             Dim fVersionMatch As Match
 
             If aPath.Contains("|") Then
                 vData = aPath.Substring(VersionedFileUpdate.FileNamePathVariable.Length).Split("|"c)
 
                 If Not Directory.Exists(vData(0)) Then
-                    Return fFileName
+                    Return highestVersionText
                 End If
 
                 ' One Try covers the whole scan, so the first file whose groups fail to convert
@@ -446,30 +446,30 @@ Namespace Updates
                 Try
                     fFilesCol = My.Computer.FileSystem.GetFiles(vData(0), FileIO.SearchOption.SearchAllSubDirectories, "*.*")
                     ' Starts at 0.0, so a file matching as 0.0 is never reported.
-                    fVersion = New Version()
+                    highestVersion = New Version()
                     For Each fFile As String In fFilesCol
                         'check if the lookup folder contains a file matching the version pattern.
                         fVersionMatch = Regex.Match(fFile, vData(1))
                         If fVersionMatch.Success Then
                             'Parse the version number depending on the pattern used.
                             If Not String.IsNullOrEmpty(fVersionMatch.Groups("Revision").Value) Then
-                                fVersion2 = New Version(CInt(fVersionMatch.Groups("Major").Value), _
+                                foundVersion = New Version(CInt(fVersionMatch.Groups("Major").Value), _
                                                         CInt(fVersionMatch.Groups("Minor").Value), _
                                                         CInt(fVersionMatch.Groups("Build").Value), _
                                                         CInt(fVersionMatch.Groups("Revision").Value))
                             ElseIf Not String.IsNullOrEmpty(fVersionMatch.Groups("Build").Value) Then
-                                fVersion2 = New Version(CInt(fVersionMatch.Groups("Major").Value), _
+                                foundVersion = New Version(CInt(fVersionMatch.Groups("Major").Value), _
                                                CInt(fVersionMatch.Groups("Minor").Value), _
                                                CInt(fVersionMatch.Groups("Build").Value))
                             Else
-                                fVersion2 = New Version(CInt(fVersionMatch.Groups("Major").Value), _
+                                foundVersion = New Version(CInt(fVersionMatch.Groups("Major").Value), _
                                                CInt(fVersionMatch.Groups("Minor").Value))
                             End If
 
                             'update local update version if a higher version is found on disk.
-                            If fVersion2 > fVersion Then
-                                fVersion = fVersion2
-                                fFileName = fVersion.ToString()
+                            If foundVersion > highestVersion Then
+                                highestVersion = foundVersion
+                                highestVersionText = highestVersion.ToString()
                             End If
 
                         End If
@@ -479,7 +479,7 @@ Namespace Updates
 
             End If
 
-            Return fFileName
+            Return highestVersionText
 
         End Function
         ''' <summary>
@@ -509,12 +509,12 @@ Namespace Updates
 
             filePath = path.Substring(VersionedFileUpdate.JarPathVariable.Length)
             If File.Exists(filePath) Then
-                Using zipStrem As New ZipInputStream(File.OpenRead(filePath))
+                Using zipStream As New ZipInputStream(File.OpenRead(filePath))
                     Dim tZipEntry As ZipEntry
 
-                    tZipEntry = zipStrem.GetNextEntry
+                    tZipEntry = zipStream.GetNextEntry
                     While Not tZipEntry Is Nothing AndAlso Not String.Equals(tZipEntry.Name, "meta-inf/module.xml", StringComparison.InvariantCultureIgnoreCase)
-                        tZipEntry = zipStrem.GetNextEntry
+                        tZipEntry = zipStream.GetNextEntry
                     End While
 
                     If Not tZipEntry Is Nothing AndAlso tZipEntry.IsFile Then
@@ -525,14 +525,14 @@ Namespace Updates
                             doc.XmlResolver = Nothing
                             ' The stream is positioned at the found entry, so Load reads only that
                             ' entry's content.
-                            doc.Load(zipStrem)
+                            doc.Load(zipStream)
                             ' A missing element or attribute throws here and leaves Nothing.
                             fileVersion = doc.SelectSingleNode("module").Attributes("vendorVersion").Value
                         Catch ex As Exception
                             'silently do nothing
                         End Try
                     End If
-                    zipStrem.Close()
+                    zipStream.Close()
                 End Using
             End If
 

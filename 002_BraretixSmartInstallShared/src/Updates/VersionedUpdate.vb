@@ -31,7 +31,7 @@ Namespace Updates
 
             Me.VersionFormat = XmlTools.GetElementValue("VersionFormat", node)
             ' Defaults to False when the element is absent.
-            Me.VersionIsNotAvailable = CBool(XmlTools.GetElementValue("VersionIsNotAvailable", node, False))
+            Me.VersionIsNotAvailable = XmlTools.GetElementValue("VersionIsNotAvailable", node, False)
         End Sub
 
 #End Region
