@@ -9,7 +9,7 @@ Public Class FormLauncher
     ''' <summary>
     ''' 300000 ms is 5 minutes.
     ''' </summary>
-    Private Const SCHDELUED_TIMER_INTERVAL As Integer = 300000
+    Private Const SCHEDULED_TIMER_INTERVAL As Integer = 300000
     Private Const AutomaticUpdateModeResetMigrationVersion As String = "3.3"
     Private ReadOnly FirstDayOfWeek As DayOfWeek = Globalization.CultureInfo.CurrentUICulture.DateTimeFormat.FirstDayOfWeek
 
@@ -118,9 +118,9 @@ Public Class FormLauncher
             Return True
         End If
 
-        Dim applicationVersion As Version = Nothing
+        Dim resetAppliedVersion As Version = Nothing
         Dim targetResetMigrationVersion As Version = Nothing
-        If Not System.Version.TryParse(currentResetAppliedVersion, applicationVersion) Then
+        If Not System.Version.TryParse(currentResetAppliedVersion, resetAppliedVersion) Then
             Return True
         End If
 
@@ -128,7 +128,7 @@ Public Class FormLauncher
             Return True
         End If
 
-        Return applicationVersion < targetResetMigrationVersion
+        Return resetAppliedVersion < targetResetMigrationVersion
 
     End Function
 
@@ -148,7 +148,7 @@ Public Class FormLauncher
         QuitToolStripMenuItem_Click(sender, e)
     End Sub
 
-    Private Sub NetworkCheangedHandler()
+    Private Sub NetworkChangedHandler()
         WinApiGateway.SetCurrentConnectionProfile(Windows.Networking.Connectivity.NetworkInformation.GetInternetConnectionProfile())
     End Sub
 
@@ -215,9 +215,9 @@ Public Class FormLauncher
         ' The network event may be raised off the UI thread, so the profile update is marshalled
         ' to the form's thread.
         If InvokeRequired Then
-            Invoke(Sub() NetworkCheangedHandler())
+            Invoke(Sub() NetworkChangedHandler())
         Else
-            NetworkCheangedHandler()
+            NetworkChangedHandler()
         End If
 
     End Sub
@@ -339,7 +339,7 @@ Public Class FormLauncher
 
     Private Async Sub FormLauncher_Load(sender As Object, e As EventArgs) Handles Me.Load
 
-        TimerCheckUpdates.Interval = FormLauncher.SCHDELUED_TIMER_INTERVAL 'interval in milliseconds, 5 minutes
+        TimerCheckUpdates.Interval = FormLauncher.SCHEDULED_TIMER_INTERVAL 'interval in milliseconds, 5 minutes
         ' The timer runs in every mode, and each tick skips only Disabled. The immediate check at
         ' load happens only in Automatic mode.
         TimerCheckUpdates.Enabled = True

@@ -1,7 +1,7 @@
 Imports Braretix.SmartInstall.Shared.Updates
 Public Class FormSettings
 
-    Private m_isAtostartEnabled As Boolean?
+    Private m_isAutostartEnabled As Boolean?
 
     Public Sub New()
 
@@ -97,7 +97,7 @@ Public Class FormSettings
     Private Async Function LoadPackages() As Task
         chklstPackages.Items.Clear()
 
-        For Each package As Package In CType(My.ProcessManager.Packages, PackageList).Packages
+        For Each package As Package In My.ProcessManager.Packages.Packages
             ' The stored list holds each item's ToString(), but this check uses package.Name. The
             ' two must give the same text for unchecked groups to stay unchecked.
             chklstPackages.Items.Add(package, Not My.ProcessManager.UnselectedPackages.Contains(package.Name))
@@ -123,7 +123,7 @@ Public Class FormSettings
 
         ' The task is created only when the scheduler lookup returned no value. This starts an
         ' elevated schtasks and blocks until it exits.
-        If chkAutoStartup.Checked AndAlso Not m_isAtostartEnabled.HasValue Then
+        If chkAutoStartup.Checked AndAlso Not m_isAutostartEnabled.HasValue Then
             Try
                 Using schTaskProcess As Process = Process.Start(New ProcessStartInfo() With {.Verb = "runas",
                                                                                     .UseShellExecute = True,
@@ -137,7 +137,7 @@ Public Class FormSettings
                                         $"Please try to re-install the application.",
                                         My.ApplicationName, MessageBoxButtons.OK, MessageBoxIcon.Error)
                     Else
-                        m_isAtostartEnabled = True
+                        m_isAutostartEnabled = True
                     End If
                 End Using
             Catch ex As System.ComponentModel.Win32Exception
@@ -145,9 +145,9 @@ Public Class FormSettings
                 Braretix.Shared.Runtime.ErrorManager.LogError(ex, "Unable create a scheduled task for automated start.")
             End Try
 
-        ElseIf m_isAtostartEnabled.HasValue Then
+        ElseIf m_isAutostartEnabled.HasValue Then
             ' The existing task was enabled or disabled with the box (btnOK_Click).
-            m_isAtostartEnabled = chkAutoStartup.Checked
+            m_isAutostartEnabled = chkAutoStartup.Checked
         End If
 
         If isCheckRequired Then
@@ -169,9 +169,9 @@ Public Class FormSettings
         With Me
             ' If the lookup returns no value, the box is left unchecked and SaveSettings will try
             ' to create the task.
-            .m_isAtostartEnabled = Await WinApiGateway.IsAutostartTaskEnabledInTheScheduler()
+            .m_isAutostartEnabled = Await WinApiGateway.IsAutostartTaskEnabledInTheScheduler()
 
-            .chkAutoStartup.Checked = .m_isAtostartEnabled.GetValueOrDefault()
+            .chkAutoStartup.Checked = .m_isAutostartEnabled.GetValueOrDefault()
         End With
 
         Await LoadPackages()
@@ -186,7 +186,7 @@ Public Class FormSettings
                chkDownloadOnMetered.Checked <> My.Settings.DownloadUpdatesOnMeteredWifi OrElse
                chkUseHttpsConnectionOnly.Checked <> My.Settings.UseHttpsConnectionOnly OrElse
                chkDoNotRemindForUpdates.Checked <> My.Settings.DoNotRemindForDeferredUpdates OrElse
-               chkAutoStartup.Checked <> m_isAtostartEnabled.GetValueOrDefault() OrElse
+               chkAutoStartup.Checked <> m_isAutostartEnabled.GetValueOrDefault() OrElse
                chkDeleteFilesAfterInstall.Checked <> My.Settings.DeleteFilesAfterInstall OrElse
                UnselectedPackageListToString() <> My.Settings.UnselectedPackages
 

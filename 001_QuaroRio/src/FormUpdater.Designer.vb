@@ -437,12 +437,12 @@ Partial Class FormUpdater
         StatusBarMain_Panel5.AccessibleDescription = ""
         Appearance6.BackColor = System.Drawing.Color.Red
         Appearance6.BackColor2 = System.Drawing.Color.Yellow
-        Appearance6.BackColorAlpha = CType(2, Infragistics.Win.Alpha)
+        Appearance6.BackColorAlpha = Infragistics.Win.Alpha.Transparent
         Appearance6.BackGradientStyle = CType(2, Infragistics.Win.GradientStyle)
         StatusBarMain_Panel5.Appearance = Appearance6
         StatusBarMain_Panel5.Key = "filesSelected"
         StatusBarMain_Panel5.Text = "0 selected"
-        StatusBarMain_Panel5.Width = WM_WINDOWPOSCHANGING
+        StatusBarMain_Panel5.Width = 70
         StatusBarMain_Panel6.AccessibleDescription = ""
         StatusBarMain_Panel6.Key = "filesDownload"
         StatusBarMain_Panel6.Text = "0  to download"
@@ -452,7 +452,7 @@ Partial Class FormUpdater
         StatusBarMain_Panel7.Text = "0 MB"
         StatusBarMain_Panel7.Width = 60
         StatusBarMain_Panel8.Key = "cboTypeOfDisplay"
-        StatusBarMain_Panel8.Style = CType(4, Infragistics.Win.UltraWinStatusBar.PanelStyle)
+        StatusBarMain_Panel8.Style = Infragistics.Win.UltraWinStatusBar.PanelStyle.ControlContainer
         StatusBarMain_Panel8.Width = 200
         StatusBarMain_Panel9.AccessibleName = ""
         StatusBarMain_Panel9.Key = "space"
@@ -461,7 +461,7 @@ Partial Class FormUpdater
         StatusBarMain_Panel10.Key = "progressOperation"
         StatusBarMain_Panel10.ProgressBarInfo.Label = "Downloading [Formatted]"
         StatusBarMain_Panel10.ProgressBarInfo.Style = CType(3, Infragistics.Win.UltraWinProgressBar.ProgressBarStyle)
-        StatusBarMain_Panel10.Style = CType(9, Infragistics.Win.UltraWinStatusBar.PanelStyle)
+        StatusBarMain_Panel10.Style = Infragistics.Win.UltraWinStatusBar.PanelStyle.Progress
         StatusBarMain_Panel10.Visible = False
         StatusBarMain_Panel10.Width = 200
         StatusBarMain_Panel11.AccessibleName = ""

@@ -114,9 +114,9 @@ Partial Public Class FormUpdater
         Dim webMan As New Braretix.SmartInstall.Shared.Net.WebManager
         For Each url In New String() {My.Settings.EulaDownloadLink}
             'Input File names from URL - for us it's one file
-            Dim ar = url.Replace("\"c, "/"c).Split("/"c)
+            Dim urlParts = url.Replace("\"c, "/"c).Split("/"c)
             'Cache the path of the temp file
-            Dim LocalFile = System.IO.Path.GetTempPath & CType(ar.GetValue(ar.GetUpperBound(0)), String)
+            Dim LocalFile = System.IO.Path.GetTempPath & CType(urlParts.GetValue(urlParts.GetUpperBound(0)), String)
             'Create a file transfer object
             Dim downLoadFile As New Braretix.Shared.Net.DownloadFileInfo(LocalFile, New Uri(url), False)
             'Add it to the files to transfer
@@ -127,7 +127,7 @@ Partial Public Class FormUpdater
             'Start downloading in sync mode
             webMan.StartTransferSync()
             'Add the Local file path
-            Return webMan.Files.Select(Function(filePath) New IO.FileInfo(filePath.LocalFileName)).ToArray
+            Return webMan.Files.Select(Function(file) New IO.FileInfo(file.LocalFileName)).ToArray
         Catch ex As Exception
             Braretix.Shared.Runtime.ErrorManager.LogError(ex)
         Finally

@@ -48,7 +48,7 @@ Partial Public Class ProcessManager
 
     End Sub
 
-    Private Sub m_DownloadManager_BatchDownloadStarted(sender As Object, e As Braretix.Shared.Net.FileTransferInfoEventArgs) Handles m_DownloadManager.BatchOperationStarted
+    Private Sub m_DownloadManager_BatchOperationStarted(sender As Object, e As Braretix.Shared.Net.FileTransferInfoEventArgs) Handles m_DownloadManager.BatchOperationStarted
 
         IsDownloadInprogress = True
 
@@ -231,8 +231,8 @@ Partial Public Class ProcessManager
 
         ' An empty subDir yields the application folder itself.
         Return IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData),
-                               ApplicationInformation.CompanyName.ToString,
-                               ApplicationInformation.ApplicationName.ToString,
+                               ApplicationInformation.CompanyName,
+                               ApplicationInformation.ApplicationName,
                                subDir)
 
     End Function
@@ -243,12 +243,12 @@ Partial Public Class ProcessManager
 
     End Function
 
-    Private Async Sub m_DownloadManager_FileOperationCompleted(sender As Object, e As FileTransferInfoEventArgs) Handles m_DownloadManager.FileDownloadCompleted
+    Private Async Sub m_DownloadManager_FileDownloadCompleted(sender As Object, e As FileTransferInfoEventArgs) Handles m_DownloadManager.FileDownloadCompleted
 
         ' Commit downloaded file data into Package definition local store.
         If TypeOf e.File.Tag Is FileDownloadInfo Then
 
-            Dim downloadedPackage = TryCast(e.File.Tag, FileDownloadInfo)
+            Dim downloadInfo = TryCast(e.File.Tag, FileDownloadInfo)
 
             ' Only downloads that overwrite an existing file are committed to the package store;
             ' errors are logged, not raised to the transfer.
@@ -256,7 +256,7 @@ Partial Public Class ProcessManager
 
                 Try
 
-                    downloadedPackage.File.SetDownloadedFileInfo(e.File.LocalFileName, downloadedPackage.IsReadmeFile)
+                    downloadInfo.File.SetDownloadedFileInfo(e.File.LocalFileName, downloadInfo.IsReadmeFile)
 
                 Catch ex As Exception
                     ErrorManager.LogError(ex)
@@ -322,11 +322,11 @@ Partial Public Class ProcessManager
             Try
                 Await InstallOneUpdate(update)
 
-            Catch ex0 As Threading.Tasks.TaskCanceledException
-                ErrorManager.LogErrorBackgroundOnly(ex0, $"""{update.UpdateName}"" installation was canceled by user")
+            Catch ex As Threading.Tasks.TaskCanceledException
+                ErrorManager.LogErrorBackgroundOnly(ex, $"""{update.UpdateName}"" installation was canceled by user")
                 Exit For
-            Catch ex1 As UnauthorizedAccessException
-                ErrorManager.LogError(ex1, $"Please run this application from the Task Scheduler or as Administrator to install ""{update.UpdateName}""")
+            Catch ex As UnauthorizedAccessException
+                ErrorManager.LogError(ex, $"Please run this application from the Task Scheduler or as Administrator to install ""{update.UpdateName}""")
                 Exit For
             Catch ex As Exception
                 ErrorManager.LogError(ex, $"Unable to start installation of: ""{update.UpdateName}"". The error was: ")
@@ -432,7 +432,7 @@ Partial Public Class ProcessManager
             ' Unselected packages are left out of "Show all files" only.
             If filesToDisplay = DisplayType.ShowAllFiles AndAlso UnselectedPackages.Contains(package.Name) Then Continue For
             If Not IO.File.Exists(package.FileName) Then Continue For
-            If package.Compressed Then Await DecompresPackage(package)
+            If package.Compressed Then Await DecompressPackage(package)
 
             ' The catalogue's own link is where relative links of its updates start from.
             Dim manager As New UpdateManager(True) With {.LocalFilePath = package.DownloadLink}
@@ -453,7 +453,7 @@ Partial Public Class ProcessManager
 
     End Function
 
-    Private Async Function DecompresPackage(package As Braretix.SmartInstall.Shared.Updates.Package) As Task
+    Private Async Function DecompressPackage(package As Braretix.SmartInstall.Shared.Updates.Package) As Task
 
         ' Because the performance score is still quite good use Deflate rather than a third-party alternative.  
         Dim outFilePath = IO.Path.Combine(IO.Path.GetTempPath, "dc1_" & IO.Path.GetRandomFileName)
@@ -499,11 +499,11 @@ Partial Public Class ProcessManager
             zippedStream.Seek(0, IO.SeekOrigin.Begin)
             ' leaveOpen is True so disposing the deflate reader leaves the file stream, and its
             ' delete-on-close, to the outer Using.
-            Using zippedStreamDefaltePath As New IO.Compression.DeflateStream(zippedStream, IO.Compression.CompressionMode.Decompress, True)
+            Using deflateStream As New IO.Compression.DeflateStream(zippedStream, IO.Compression.CompressionMode.Decompress, True)
 
                 Do
 
-                    readSize = Await zippedStreamDefaltePath.ReadAsync(buffer, 0, 1024)
+                    readSize = Await deflateStream.ReadAsync(buffer, 0, bufferSize)
                     Await outputStream.WriteAsync(buffer, 0, readSize)
 
                 Loop While readSize
