@@ -34,7 +34,7 @@ ET.ElementTree(root).write(path, encoding='utf-8', xml_declaration=True)
 PY
 
 export MONO_IOMAP=all PATH="$PWD/stubs/schtasks/path:$PATH"
-cd 001_QuaroRio/src/bin/Release/net48
+cd QuaroRio/bin/Release/net48
 if [ -n "${DISPLAY:-}" ]; then
     mono QuaroRio.exe "$@"
 else
