@@ -364,14 +364,9 @@ Namespace Net
           SignalEvent(TransferEventType.FileDownloadCompleted, New FileTransferInfoEventArgs(info, info.FileSize, info.FileSize, m_CurrentTransferSpeed))
         End If
 
-      Catch ex As NotSupportedException
-        If m_IsAsynchronous = False Then
-          'Do not catch previous errors for synchronous downloads
-          Throw
-        End If
-        If m_ContinueTranferOnError = False Then CancelTransfer()
-        SignalEvent(TransferEventType.TransferError, New TransferErrorEventArgs(ex, info))
-        m_WaitHandle.Set()
+      Catch ex As NotSupportedException When m_IsAsynchronous = False
+        'Do not catch previous errors for synchronous downloads
+        Throw
       Catch ex As Exception
         ' When errors are not tolerated, the queue is cleared and a synchronous run rethrows.
         ' Otherwise the error is only reported and the loop moves on.
